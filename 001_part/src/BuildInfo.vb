@@ -1,0 +1,12 @@
+Friend Module BuildInfo
+
+    ''' <summary>
+    ''' Build number of the application relative to build 4200
+    ''' </summary>
+    ''' <remarks></remarks>
+    Friend Function GetBuildNumber() As Integer
+        ' Build 4250 gives 50. Builds below 4200 give negative numbers.
+        Dim SS As Integer = My.Application.Info.Version.Build - 4200
+        Return CInt(SS)
+    End Function
+End Module

@@ -1,0 +1,172 @@
+Imports System.Threading
+Imports System.Security.AccessControl
+Imports System.Security.Principal
+
+
+Module DiskIpcModule
+
+
+  Friend ReadOnly Disks As New List(Of DiskDescription)
+
+  <Serializable()> _
+  Friend NotInheritable Class DiskDescriptionList
+    Friend Disks As New List(Of DiskDescription)
+    Friend Timestamp As DateTime
+    Public Overrides Function ToString() As String
+      Dim sb As String
+      sb = Timestamp.Ticks.ToString + RS
+      For Each l_ As DiskDescription In Disks
+        ' Disk text is RS-separated, so LS must differ from RS, and no field may contain either.
+        sb &= l_.ToString + LS
+      Next
+      Return sb
+    End Function
+  End Class
+
+  <Serializable()> _
+  Friend NotInheritable Class DiskDescription
+    Friend DisplayName As String = "/"
+    Friend Model As String = String.Empty
+    Friend Revision As String = String.Empty
+    Friend Serial As String = String.Empty
+    Friend Attributes As SortedList(Of Byte, Smart.SmartAttribute) = New SortedList(Of Byte, Smart.SmartAttribute)
+    Friend Prediction As New SortedList(Of Byte, TimeSpan)
+    Friend ChartsA As New SortedList(Of Byte, Connection.ChartA)
+    Friend ChartsB As New SortedList(Of Byte, Connection.ChartB)
+    Public Sub New()
+
+    End Sub
+    ''' <summary>
+    ''' Reads fields in exactly the order ToString writes them: four strings, then each collection
+    ''' as a count followed by key/value pairs. For one attribute with key 5 and the rest empty, the
+    ''' text is "name,model,rev,serial,1,5,attr,0,0,0," with RS as separator. Short or malformed
+    ''' text throws.
+    ''' </summary>
+    Public Sub New(ByVal s As String)
+      Dim d As String() = Split(s, RS)
+      DisplayName = d(0)
+      Model = d(1)
+      Revision = d(2)
+      Serial = d(3)
+      Dim i As Integer = 4
+      Dim upper As Integer = CInt(d(i))
+      i += 1
+      For q As Integer = 0 To (upper - 1)
+        Dim key As Byte = CByte(d(i))
+        i += 1
+        Dim val As New Smart.SmartAttribute(d(i))
+        i += 1
+        Attributes.Add(key, val)
+      Next
+      upper = CInt(d(i))
+      i += 1
+      For q As Integer = 0 To (upper - 1)
+        Dim key As Byte = CByte(d(i))
+        i += 1
+        Dim val As New TimeSpan(CLng(d(i)))
+        i += 1
+        Prediction.Add(key, val)
+      Next
+      upper = CInt(d(i))
+      i += 1
+      For q As Integer = 0 To (upper - 1)
+        Dim key As Byte = CByte(d(i))
+        i += 1
+        Dim val As New Connection.ChartA(d(i))
+        i += 1
+        ChartsA.Add(key, val)
+      Next
+      upper = CInt(d(i))
+      i += 1
+      For q As Integer = 0 To (upper - 1)
+        Dim key As Byte = CByte(d(i))
+        i += 1
+        Dim val As New Connection.ChartB(d(i))
+        i += 1
+        ChartsB.Add(key, val)
+      Next
+    End Sub
+
+    Public Overrides Function ToString() As String
+
+      Dim sb As String = DisplayName + RS + Model + RS + Revision + RS + Serial + RS
+      ' A Nothing collection is written as count 0, so it reads back as an empty list, not
+      ' Nothing.
+      If Attributes Is Nothing Then
+        sb &= "0" & RS
+      Else
+        sb &= Attributes.Count & RS
+        For Each kv As KeyValuePair(Of Byte, Smart.SmartAttribute) In Attributes
+          sb &= kv.Key.ToString + RS
+          sb &= kv.Value.ToString + RS
+        Next
+      End If
+
+
+      If Prediction Is Nothing Then
+        sb &= "0" & RS
+      Else
+        sb &= Prediction.Count & RS
+        For Each kv As KeyValuePair(Of Byte, TimeSpan) In Prediction
+          sb &= kv.Key.ToString + RS
+          ' Stored as ticks and read back with CLng.
+          sb &= kv.Value.Ticks.ToString + RS
+        Next
+      End If
+
+      If ChartsA Is Nothing Then
+        sb &= "0" & RS
+      Else
+        sb &= ChartsA.Count & RS
+        For Each kv As KeyValuePair(Of Byte, Connection.ChartA) In ChartsA
+          sb &= kv.Key.ToString + RS
+          sb &= kv.Value.ToString + RS
+        Next
+      End If
+
+
+      If ChartsB Is Nothing Then
+        sb &= "0" & RS
+      Else
+        sb &= ChartsB.Count & RS
+        For Each kv As KeyValuePair(Of Byte, Connection.ChartB) In ChartsB
+          sb &= kv.Key.ToString + RS
+          sb &= kv.Value.ToString + RS
+        Next
+      End If
+
+      Return sb
+
+    End Function
+
+  End Class
+
+
+  Private wb As Mutex = Nothing
+
+  Friend Sub AcquireLock()
+    ' Waits without timeout. CreateMutex must run first, and the same thread must call
+    ' ReleaseLock.
+    wb.WaitOne(-1, False)
+  End Sub
+
+  Friend Sub ReleaseLock()
+    wb.ReleaseMutex()
+  End Sub
+
+  Friend Sub CreateMutex()
+    Dim m As New MutexSecurity()
+    ' Gives everyone full control, so processes under other accounts can open the same named
+    ' mutex.
+    m.AddAccessRule(New MutexAccessRule(New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing), MutexRights.FullControl, AccessControlType.Allow))
+
+    Dim created As Boolean
+    ' If the mutex already exists, the existing one is opened and the security argument has no
+    ' effect.
+    wb = New Mutex(False, U.GY, created, m)
+
+    DebugLog.LogMessage(m.GetSecurityDescriptorSddlForm(AccessControlSections.All))
+
+  End Sub
+
+End Module
