@@ -591,6 +591,7 @@ Friend Module BinaryHelpers
 #End Region
 
 #Region "Pathnames treatment"
+    Friend ReadOnly PathSep As String = IO.Path.DirectorySeparatorChar
     Friend Function AddTrailingSeparator(ByVal as_Path As String) As String
         ' An empty path becomes the separator alone.
         If as_Path = String.Empty Then Return PathSep

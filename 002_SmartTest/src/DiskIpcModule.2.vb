@@ -3,15 +3,32 @@ Imports System.Security.AccessControl
 Imports System.Security.Principal
 
 
-Module DiskIpcModule
+Partial Module DiskIpcModule
 
 
   Friend ReadOnly Disks As New List(Of DiskDescription)
+
+  ' Control characters that no field holds: RS ends each field, LS ends each disk.
+  Friend ReadOnly RS As String = ChrW(30)
+  Friend ReadOnly LS As String = ChrW(31)
 
   <Serializable()> _
   Friend NotInheritable Class DiskDescriptionList
     Friend Disks As New List(Of DiskDescription)
     Friend Timestamp As DateTime
+    Public Sub New()
+
+    End Sub
+    ''' <summary>
+    ''' Reads back what ToString writes: the timestamp's ticks and RS, then each disk's text and LS.
+    ''' </summary>
+    Public Sub New(ByVal s As String)
+      Dim p As Integer = s.IndexOf(RS)
+      Timestamp = New DateTime(CLng(s.Substring(0, p)))
+      For Each d As String In Split(s.Substring(p + 1), LS)
+        If d <> String.Empty Then Disks.Add(New DiskDescription(d))
+      Next
+    End Sub
     Public Overrides Function ToString() As String
       Dim sb As String
       sb = Timestamp.Ticks.ToString + RS

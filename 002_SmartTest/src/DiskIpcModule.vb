@@ -3,11 +3,11 @@ Imports System.Runtime.Remoting.Channels.Ipc
 Imports System.Runtime.Remoting
 Imports System.Runtime.Serialization.Formatters
 
-Module DiskIpcModule
+Partial Module DiskIpcModule
 
     Private comChannel As CommChannelImpl
 
-    Friend Sub CreateMutex()
+    Friend Sub CreateChannel()
 
         ' Create the IpcChannel with the given name and priority 
         Dim props As Collections.IDictionary = New Collections.Hashtable()

@@ -35,7 +35,6 @@ Partial Class FormEnterKey
         '
         'BtnOK
         '
-        Me.BtnOK.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.BtnOK.Location = New System.Drawing.Point(75, 177)
         Me.BtnOK.Name = "BtnOK"
         Me.BtnOK.Size = New System.Drawing.Size(75, 23)

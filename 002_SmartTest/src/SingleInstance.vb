@@ -10,6 +10,7 @@ Module SingleInstance
         Catch ex As Exception
             DebugLog.LogException(ex)
         End Try
+        DiskIpcModule.CreateChannel()
         DiskIpcModule.CreateMutex()
         LicenseManager.hq()
     End Sub
