@@ -38,7 +38,7 @@ Friend Module Buffers
 
         Friend Sub CopyFromStructure(ByVal obj As Object)
             Trace.Assert(Marshal.SizeOf(obj) >= Bytes.Length)
-            Converter.CopyMemory(Bytes, 0UI, CUInt(Marshal.SizeOf(obj)), obj)
+            BinaryHelpers.ReadStructure(Bytes, 0UI, CUInt(Marshal.SizeOf(obj)), obj)
         End Sub
 
         ''' <summary>
@@ -47,7 +47,7 @@ Friend Module Buffers
         Friend Sub WriteAt(ByVal SectorBufferIndex As Integer, ByVal count As Integer, ByVal obj As Object)
             Trace.Assert(count > 0)
             Trace.Assert(count <= 512)
-            Converter.CopyMemory(Bytes, CUInt(SectorBufferIndex), CUInt(count), obj)
+            BinaryHelpers.ReadStructure(Bytes, CUInt(SectorBufferIndex), CUInt(count), obj)
         End Sub
 
         Friend Function ReadBytes(ByVal iIndex As Integer, ByVal count As Integer) As Byte()

@@ -123,7 +123,7 @@ Friend Module Setup
             If title = String.Empty Then
                 title = ResourceStringReader.GetResourceString(-2003437822)
             End If
-            Dim details As String = Converter.FormatSize(GetSectorCount() * 512L) + ResourceStringReader.GetResourceString(-2003450811) + Company
+            Dim details As String = BinaryHelpers.FormatByteSize(GetSectorCount() * 512L) + ResourceStringReader.GetResourceString(-2003450811) + Company
             If GetMediaTypeName() <> String.Empty Then
                 details = details + ResourceStringReader.GetResourceString(-2003450625) + GetMediaTypeName() + ResourceStringReader.GetResourceString(-2003450634)
             End If

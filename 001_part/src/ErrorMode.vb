@@ -38,7 +38,7 @@ Partial Module ErrorMode
         ''' load clears it first.
         ''' </summary>
         Private ReadCache As New SortedList(Of Long, Buffers.DataBuffer)()
-        Private FailedSectors As New Converter.SectorSet(Of Long)()
+        Private FailedSectors As New BinaryHelpers.MemoryAwareSet(Of Long)()
         Protected Path As String = String.Empty
         Private NativeBuffer As IntPtr = IntPtr.Zero
         Private NativeBufferSize As Integer = 0
@@ -48,7 +48,7 @@ Partial Module ErrorMode
         ''' DetermineReadAheadSize may replace it.
         ''' </summary>
         Private ReadAheadSize As Long = 128
-        Private FailedReadAhead As New Converter.SectorSet(Of Long)()
+        Private FailedReadAhead As New BinaryHelpers.MemoryAwareSet(Of Long)()
         Private SyncRoot As Object = New Object()
         ''' <summary>
         ''' These flags let TryGetSector skip the set lookups until the first failure has been
@@ -57,11 +57,11 @@ Partial Module ErrorMode
         Private HasFailedSectors As Boolean = False
         Private HasFailedReadAhead As Boolean = False
 
-        Friend MustOverride ReadOnly Property GetDiskFormat As DiskFormat
-        Friend MustOverride ReadOnly Property GetMediaType As DiskMediaType
-        Friend MustOverride ReadOnly Property GetBusType As DiskBusType
-        Friend MustOverride ReadOnly Property GetImageIndex As Integer
-        Friend MustOverride ReadOnly Property GetFilePath As String
+        Friend MustOverride Function GetDiskFormat() As DiskFormat
+        Friend MustOverride Function GetMediaType() As DiskMediaType
+        Friend MustOverride Function GetBusType() As DiskBusType
+        Friend MustOverride Function GetImageIndex() As Integer
+        Friend MustOverride Function GetFilePath() As String
 
         Public Sub New()
         End Sub
@@ -210,7 +210,7 @@ Partial Module ErrorMode
             ' 825,032,704.
             Dim low As UInteger = CUInt(offset Mod 4294967296L)
             Dim high As UInteger = CUInt(offset \ 4294967296L)
-            Dim result As UInteger = NativeMethods.SetFilePointer(Handle, low, high, MoveMethod.FileBegin)
+            Dim result As UInteger = NativeMethods.SetFilePointer(Handle, low, high, SmartTest.NativeMethods.SeekOrigin2.FileBegin)
             ' SetFilePointer returns the new low part and writes the new high part back into high.
             ' Both must match the request, or the seek is treated as failed.
             If result <> low Then
@@ -274,7 +274,7 @@ Partial Module ErrorMode
                 Return True
             End If
             SyncLock SyncRoot
-                If HasFailedSectors AndAlso FailedSectors.Contains(sector) Then
+                If HasFailedSectors AndAlso FailedSectors.ContainsEntry(sector) Then
                     Return False
                 End If
                 If ReadCache.ContainsKey(sector) Then
@@ -286,7 +286,7 @@ Partial Module ErrorMode
                     ' A window that overlaps a sector from an earlier failed batch is read one
                     ' sector at a time, so one bad sector does not keep failing whole batches.
                     For i As Integer = 0 To CInt(ReadAheadSize - 1)
-                        If FailedReadAhead.Contains(sector + i) Then
+                        If FailedReadAhead.ContainsEntry(sector + i) Then
                             readAhead = False
                             Exit For
                         End If
@@ -308,12 +308,12 @@ Partial Module ErrorMode
                         For i As Integer = 0 To CInt(ReadAheadSize - 1)
                             ' The whole window is marked, because a failed batch does not show
                             ' which sector caused it.
-                            FailedReadAhead.Add(sector + i)
+                            FailedReadAhead.AddEntry(sector + i)
                         Next
                     Catch ex As OutOfMemoryException
                         ' If the set outgrows memory, it is emptied and those sectors become
                         ' eligible for retry. No data is lost, only the memory of failures.
-                        FailedReadAhead.Clear()
+                        FailedReadAhead.ClearEntries()
                         GC.Collect()
                         GC.WaitForPendingFinalizers()
                         GC.Collect()
@@ -326,9 +326,9 @@ Partial Module ErrorMode
                     Return True
                 End If
                 Try
-                    FailedSectors.Add(sector)
+                    FailedSectors.AddEntry(sector)
                 Catch ex As OutOfMemoryException
-                    FailedSectors.Clear()
+                    FailedSectors.ClearEntries()
                     GC.Collect()
                     GC.WaitForPendingFinalizers()
                     GC.Collect()
@@ -496,6 +496,11 @@ Partial Module ErrorMode
         Friend Capacity As ULong = 0
         Friend AvailableBytes As ULong = 0
         Friend RotationRate As UInteger = 0
+        Friend ModelHex As String = String.Empty
+        Friend RevisionHex As String = String.Empty
+        Friend SerialHex As String = String.Empty
+        Friend QueueDepth As Integer = 0
+        Friend NvCacheSize As ULong = 0
     End Class
 
     Friend Enum FormFactor As Byte

@@ -17,7 +17,7 @@ Friend Class ErrorReportForm
             ' A report is sent only when the user has typed an e-mail, not when the box is empty
             ' or still shows the placeholder.
             If (txtUserEmail.Text <> String.Empty And txtUserEmail.Text <> "Your email address here...") Then
-                SessionLog.SendToServer(txtUserEmail.Text)
+                CrashReporter.SetCustomMessage(txtUserEmail.Text)
             End If
         Else
             Me.DialogResult = DialogResult.No
@@ -35,21 +35,21 @@ Friend Class ErrorReportForm
 
         picErrorIcon.Image = Drawing.SystemIcons.Error.ToBitmap
 
-        txtErorrMessage.Text = SessionLog.GetMessage
-        Me.Text = SessionLog.GetSubTitle
+        txtErorrMessage.Text = CrashReporter.GetUserComments
+        Me.Text = CrashReporter.GetEmailSubject
         ' The height starts at 140 and grows by 30 for the question, then 70 more for the e-mail
         ' box. btnOk sits 70 above the bottom edge, so a height of 240 puts it at 170.
         Me.Height = 140
 
-        If SessionLog.AskUserToSendReport Then
+        If CrashReporter.GetRequireConsent Then
 
-            chkSendReport.Text = SessionLog.GetQuestion
+            chkSendReport.Text = CrashReporter.GetSupportEmail
             chkSendReport.Visible = True
             Me.Height += 30
 
-            If SessionLog.IsAskForEmail Then
+            If CrashReporter.GetSilentMode Then
                 Me.Height += 70
-                lblAskUserEmailText.Text = SessionLog.GetEmailText
+                lblAskUserEmailText.Text = CrashReporter.GetProductName
                 lblAskUserEmailText.Visible = True
                 txtUserEmail.Visible = True
             End If

@@ -25,41 +25,31 @@ Friend NotInheritable Class FileDisk
         Return openedPath
     End Function
 
-    Friend Overrides ReadOnly Property GetFilePath As String
-        Get
+    Friend Overrides Function GetFilePath() As String
             Return openedPath
-        End Get
-    End Property
+    End Function
 
-    Friend Overrides ReadOnly Property GetBusType As DiskBusType
-        Get
+    Friend Overrides Function GetBusType() As DiskBusType
             Return DiskBusType.File
-        End Get
-    End Property
+    End Function
 
-    Friend Overrides ReadOnly Property GetMediaType As DiskMediaType
-        Get
+    Friend Overrides Function GetMediaType() As DiskMediaType
             Return DiskMediaType.Unknown
-        End Get
-    End Property
+    End Function
 
-    Friend Overrides ReadOnly Property GetImageIndex As Integer
-        Get
+    Friend Overrides Function GetImageIndex() As Integer
             Return 3
-        End Get
-    End Property
+    End Function
 
     Friend Overrides Sub AddToListView(ByVal item As ListViewItem, ByVal view As ListView)
         item.Text = GetOpenedPath()
         ' The size column assumes 512 bytes per sector, the same as GetSizeInBytes.
-        item.SubItems.Add(Converter.FormatSize(GetSectorCount() * 512))
+        item.SubItems.Add(BinaryHelpers.FormatByteSize(GetSectorCount() * 512))
         MyBase.AddToListView(item, view)
     End Sub
 
-    Friend Overrides ReadOnly Property GetDiskFormat As DiskFormat
-        Get
+    Friend Overrides Function GetDiskFormat() As DiskFormat
             Return DiskFormat.Unknown
-        End Get
-    End Property
+    End Function
 
 End Class

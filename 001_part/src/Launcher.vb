@@ -16,7 +16,7 @@ Module Launcher
     Dim m_fmos_length As UInteger = 0UI
     Dim UpdateTmr As New System.Timers.Timer()
     Dim m_count As Integer = 0
-    Private Sub WriteDiskDescriptionList(ByVal x As SmartService.IPC.DiskDescriptionList)
+    Private Sub WriteDiskDescriptionList(ByVal x As DiskIpcModule.DiskDescriptionList)
         Logger.Trace_Enter("WriteDiskDescriptionList")
         If x Is Nothing Then
             Logger.Trace_Enter("x is Nothing")
@@ -50,7 +50,7 @@ Module Launcher
 
         ' Shared memory is resized and written only while the disk mutex is held. The Finally
         ' releases it even if mapping fails.
-        SmartService.IPC.CreateDiskMutex()
+        DiskIpcModule.AcquireLock()
         Logger.Trace_Enter("accquire mutex")
         Try
             ' The mapping is rebuilt only when the payload size changes. At the same size, the
@@ -80,7 +80,7 @@ Module Launcher
                 Try
                     m_hFileMappingObject = CUInt(CInt(NativeMethods.CreateFileMappingW(UInt32.MaxValue, _
                         IntPtr.Zero, _
-                        NativeMethods.FileMappingProtection.PageExecuteReadWrite, 0UI, _
+                        SmartTest.NativeMethods.SecurityAttributes.PageExecuteReadWrite, 0UI, _
                         CUInt(ipc_text.Length), "ipc_textString")))
                     Diagnostics.Trace.Assert(m_hFileMappingObject <> 0UI _
                                              , System.Runtime.InteropServices.Marshal.GetLastWin32Error())
@@ -108,7 +108,7 @@ Module Launcher
                     m_fmos_start, i, ipc_text(i))
             Next
         Finally
-            SmartService.IPC.ReleaseDiskMutex()
+            DiskIpcModule.ReleaseLock()
         End Try
         Logger.Trace_Enter("WriteDiskDescriptionList exit")
     End Sub
@@ -196,7 +196,7 @@ Module Launcher
             If sc = 0UI Then Return
 
             Try
-                NativeMethods.ControlService(sc, NativeMethods.ServiceControl.Stop, ssp)
+                NativeMethods.ControlService(sc, SmartTest.NativeMethods.ServiceControl.Stop, ssp)
 
                 ' Polls about once a second for up to ten seconds until the state is
                 ' SERVICE_STOPPED (1). If it is still not stopped, this throws and the service is
@@ -228,10 +228,10 @@ Module Launcher
     End Sub
     <STAThread()> _
     Public Sub Main()
-        SessionLog.SetName("ServiceMain Session")
-        SessionLog.SetLogLevel(CStr(5))
-        SessionLog.SetVersion(BuildInfo.GetBuildNumber().ToString())
-        SessionLog.Open()
+        CrashReporter.SetProductName("ServiceMain Session")
+        CrashReporter.SetLogToFile(True)
+        CrashReporter.SetApplicationVersion(BuildInfo.GetBuildNumber().ToString())
+        DebugLog.OpenLogFile()
         UiHelpers.BeginWait()
 
         Logger.Trace_Enter("ServiceMain")
@@ -281,18 +281,18 @@ Module Launcher
     ''' DiskNum is the Windows disk index as text. The disk is disposed on return, and any read
     ''' error propagates to the caller.
     ''' </summary>
-    Friend Function ReadDiskDescription(ByVal DiskNum As String) As SmartService.IPC.DiskDescription
+    Friend Function ReadDiskDescription(ByVal DiskNum As String) As DiskIpcModule.DiskDescription
         Using disk_j As SmartNative.PhysicalDisk = _
                         New SmartNative.PhysicalDisk(DiskNum)
-            Dim d As New SmartService.IPC.DiskDescription
+            Dim d As New DiskIpcModule.DiskDescription
             d.Model = disk_j.GetInfo().Model
-            d.Revision = disk_j.GetInfo().Revision
-            d.Serial = disk_j.GetInfo().Serial
-            d.A = disk_j.ReadSmartAttributes()
+            d.Revision = disk_j.GetInfo().FirmwareRevision
+            d.Serial = disk_j.GetInfo().SerialNumber
+            d.Attributes = disk_j.ReadSmartAttributes()
             With d
                 .DisplayName = "Disk Number Windows " + DiskNum + "; Connected via " _
                                + disk_j.GetListViewText() + ",Capacity in GB :" _
-                               + Converter.conv2giga(disk_j.GetSizeInBytes())
+                               + BinaryHelpers.conv2giga(disk_j.GetSizeInBytes())
             End With
 
             Return d
@@ -309,12 +309,12 @@ Module Launcher
         ' every 60 to 65 s.
         If x.TotalSeconds < 60UI Then Return
 
-        Dim t As New SmartService.IPC.DiskDescriptionList
+        Dim t As New DiskIpcModule.DiskDescriptionList
         ' Probes disk indices 0 through 10. A missing or unreadable disk throws and is skipped, so
         ' the list holds only disks that read fully.
         For i As Integer = 0 To 10
             Try
-                t.L.Add(ReadDiskDescription(i.ToString()))
+                t.Disks.Add(ReadDiskDescription(i.ToString()))
             Catch ex As Exception
             End Try
         Next
@@ -329,7 +329,7 @@ Module Launcher
         ' The mutex is opened and the handler attached only once, so a restart after
         ' StopMonitoring does not add a second handler.
         If firsttime Then
-            SmartService.IPC.OpenDiskMutex()
+            DiskIpcModule.CreateMutex()
             AddHandler UpdateTmr.Elapsed, AddressOf UpdateTmr__Elapsed
             firsttime = False
         End If

@@ -5,8 +5,8 @@ Friend Module SettingsProvider
     ''' <summary>
     ''' Every caller gets the same shared default settings instance.
     ''' </summary>
-    Friend Function GetSettings() As My.MySettings
-        Return My.MySettings.Default
+    Friend Function GetSettings() As SmartTest.My.MySettings
+        Return SmartTest.My.MySettings.Default
     End Function
 
 End Module

@@ -80,10 +80,10 @@ Friend Module SmartNative
 
         ' Read SMART information from the device
         ' Returns nothing if not SMART capable (or SMART disabled)
-        Friend Function ReadSmartAttributes() As SortedList(Of Byte, SmartService.Smart.SmartAttribute)
+        Friend Function ReadSmartAttributes() As SortedList(Of Byte, Smart.SmartAttribute)
 
             ' Create the list to store SMART attributes in
-            Dim attributes As New SortedList(Of Byte, SmartService.Smart.SmartAttribute)
+            Dim attributes As New SortedList(Of Byte, Smart.SmartAttribute)
 
             ' Nothing is returned in several cases: the version query failed, SMART is not
             ' supported, or any of the three commands failed. An empty list means SMART worked but
@@ -174,7 +174,7 @@ Friend Module SmartNative
                 Marshal.PtrToStructure(dataPtr, data)
 
                 Dim entry As SmartAttributeEntry
-                Dim attribute As SmartService.Smart.SmartAttribute
+                Dim attribute As Smart.SmartAttribute
                 ' The table holds 30 entries of 12 bytes starting at byte 2 of Data. Entry i
                 ' begins at 2 + 12 * i: entry 0 at 2, entry 29 at 350.
                 For i As Integer = 0 To 29
@@ -187,12 +187,12 @@ Friend Module SmartNative
 
                         ' If two entries share an Id, the later one replaces the earlier in the
                         ' list.
-                        attribute = New SmartService.Smart.SmartAttribute
-                        attribute.VendorRawValue = entry.GetRawValue()
-                        attribute.VendorThreshold = 0
-                        attribute.VendorCurrentValue = entry.Current
-                        attribute.VendorWorstValue = entry.Worst
-                        attribute.VendorThresholdExceeded = Not ((entry.Flags And 1) = 0)
+                        attribute = New Smart.SmartAttribute
+                        attribute.RawValue = entry.GetRawValue()
+                        attribute.Threshold = 0
+                        attribute.CurrentValue = entry.Current
+                        attribute.WorstValue = entry.Worst
+                        attribute.IsPreFailure = Not ((entry.Flags And 1) = 0)
 
                         ' Add the attribute to the list
                         attributes(entry.Id) = attribute
@@ -225,7 +225,7 @@ Friend Module SmartNative
 
                     ' Don't process thresholds if we don't have a corresponding attribute
                     If thresholdId <> 0 AndAlso attributes.ContainsKey(thresholdId) Then
-                        attributes(thresholdId).VendorThreshold = thresholdValue
+                        attributes(thresholdId).Threshold = thresholdValue
                     End If
 
                 Next
@@ -345,11 +345,11 @@ Friend Module SmartNative
                             SerialNumber = String.Empty
                         Else
                             ' Discard serial numbers made of too few different characters
-                            Dim characters As New Converter.CharList(Of Char)
+                            Dim characters As New BinaryHelpers.UniqueItemSet(Of Char)
                             For Each character As Char In SerialNumber
-                                characters.AddUnique(character)
+                                characters.TryAddItem(character)
                             Next
-                            If characters.Count() < 4 Then
+                            If characters.GetItemCount() < 4 Then
                                 SerialNumber = String.Empty
                             End If
                         End If
@@ -437,7 +437,7 @@ Friend Module SmartNative
             If mModel <> String.Empty Then
                 Info.Model = mModel
             End If
-            Info.Firmware = mRevision
+            Info.FirmwareRevision = mRevision
             Info.SerialNumber = SerialNumber
 
             ' Get the drive geometry
@@ -450,8 +450,8 @@ Friend Module SmartNative
                     Marshal.PtrToStructure(geometryPtr, geometry)
                     ' When the geometry request fails, LogicalSectorSize keeps its previous value.
                     ' The physical sector and cache sizes below are scaled by it.
-                    Info.LogicalSectorSize = geometry.SectorSize
-                    Logger.LogFormat(ResourceStringReader.GetResourceString(-2003450213), Info.LogicalSectorSize)
+                    Info.BytesPerSector = geometry.SectorSize
+                    Logger.LogFormat(ResourceStringReader.GetResourceString(-2003450213), Info.BytesPerSector)
                 End If
 
             Finally
@@ -717,10 +717,10 @@ Friend Module SmartNative
                 ' Word 106 counts only with bit 14 set and bit 15 clear. Its low 4 bits are a
                 ' power of two, so 512-byte logical sectors and a value of 3 give 4096. Otherwise
                 ' PhysicalSectorSize is left unchanged.
-                Info.PhysicalSectorSize = CULng(Info.LogicalSectorSize * 2 ^ (words(106) And 15))
+                Info.BytesPerPhysicalSector = CULng(Info.BytesPerSector * 2 ^ (words(106) And 15))
             End If
 
-            Logger.LogFormat(ResourceStringReader.GetResourceString(-2003449882), Info.PhysicalSectorSize, Info.LogicalSectorSize)
+            Logger.LogFormat(ResourceStringReader.GetResourceString(-2003449882), Info.BytesPerPhysicalSector, Info.BytesPerSector)
 
             ' Form factor
             Select Case words(168) And 15
@@ -746,7 +746,7 @@ Friend Module SmartNative
                 ' Bit 0 or bit 4 of word 214 (mask 17) enables this. Words 215 and 216 are the low
                 ' and high halves of a count of logical sectors: 215 = 0 and 216 = 1 give 65,536
                 ' sectors, 32 MiB at 512 bytes.
-                Info.NvCacheSize = CULng(Info.LogicalSectorSize * (words(215) + 65536.0 * words(216)))
+                Info.NvCacheSize = CULng(Info.BytesPerSector * (words(215) + 65536.0 * words(216)))
             End If
 
             ' Nominal media rotation rate
@@ -761,9 +761,9 @@ Friend Module SmartNative
                 End If
             Next
 
-            Logger.LogFormat(ResourceStringReader.GetResourceString(-2003449934), Info.LogicalSectorSize, Info.PhysicalSectorSize)
+            Logger.LogFormat(ResourceStringReader.GetResourceString(-2003449934), Info.BytesPerSector, Info.BytesPerPhysicalSector)
 
-            Logger.LogFormat(ResourceStringReader.GetResourceString(-2003449978), Converter.FormatSize(Info.Capacity), Converter.FormatSize(Info.NvCacheSize))
+            Logger.LogFormat(ResourceStringReader.GetResourceString(-2003449978), BinaryHelpers.FormatByteSize(Info.Capacity), BinaryHelpers.FormatByteSize(Info.NvCacheSize))
 
             Logger.LogFormat(ResourceStringReader.GetResourceString(-2003450780), Info.FormFactor.ToString(), Info.RotationRate)
 
@@ -783,7 +783,7 @@ Friend Module SmartNative
 
             Dim caption As String = ResourceStringReader.GetResourceString(-2003450847) & mDeviceNumber & ResourceStringReader.GetResourceString(-2003450859) & GetListViewText()
             ' Size is always computed with 512 bytes per sector.
-            Dim sizeText As String = Converter.FormatSize(GetSectorCount() * 512L)
+            Dim sizeText As String = BinaryHelpers.FormatByteSize(GetSectorCount() * 512L)
 
             If DiskType = ErrorMode.DiskBusType.FailurePredicted Then
                 sizeText &= ResourceStringReader.GetResourceString(-2003450865)
@@ -841,7 +841,7 @@ Friend Module SmartNative
 
             For Each drive As DriveInfo In DriveInfo.GetDrives()
 
-                Dim volumeName As String = Converter.RemoveTrailingSlash(drive.RootDirectory.FullName)
+                Dim volumeName As String = BinaryHelpers.RemoveTrailingSeparator(drive.RootDirectory.FullName)
                 Logger.Log(ResourceStringReader.GetResourceString(-2003450642) & volumeName)
 
                 ' The output is a 4-byte extent count, padding to 8, then 24-byte extents with the
@@ -977,7 +977,7 @@ Friend Module SmartNative
             Dim lowPart As UInteger = CUInt(position Mod 4294967296L)
             Dim highPart As UInteger = CUInt(position \ 4294967296L)
 
-            Dim newLowPart As UInteger = NativeMethods.SetFilePointer(Handle, lowPart, highPart, NativeMethods.MoveMethod.FileBegin)
+            Dim newLowPart As UInteger = NativeMethods.SetFilePointer(Handle, lowPart, highPart, SmartTest.NativeMethods.SeekOrigin2.FileBegin)
             ' No write happens unless the position reached matches the requested one in both
             ' halves.
             If newLowPart <> lowPart Then

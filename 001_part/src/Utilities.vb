@@ -218,24 +218,24 @@ Friend Module Utilities
         form.Opacity = 1
     End Sub
 
-    Private mShowForms As New Converter.CharList(Of Form)
+    Private mShowForms As New BinaryHelpers.UniqueItemSet(Of Form)
     Friend Sub AttachFadeEffects(ByVal form As Form)
         ' The membership check keeps Shown and FormClosed from getting a second handler. A second
         ' handler would make the fade run twice.
-        If mShowForms.Contains(form) Then Exit Sub
+        If mShowForms.ContainsItem(form) Then Exit Sub
         AddHandler form.FormClosed, AddressOf OnFormClosedFade
         AddHandler form.Shown, AddressOf FadeIn
         ' A hidden form starts almost transparent so it does not appear at full opacity before
         ' FadeIn runs.
         If Not form.Visible Then form.Opacity = 0.1
-        mShowForms.Add(form)
+        mShowForms.TryAddItem(form)
     End Sub
 
     '========================================================================
     ' FILE NAMES
     '========================================================================
 
-    Private InvalidChars As New Converter.CharList(Of Char)
+    Private InvalidChars As New BinaryHelpers.UniqueItemSet(Of Char)
 
     ''' <summary>
     ''' Must run before SanitizeFileName. Until then InvalidChars is empty and only control
@@ -247,27 +247,27 @@ Friend Module Utilities
         ' file names by an underscore
         Dim ch As Char
         For Each ch In invalid
-            InvalidChars.Add(ch)
+            InvalidChars.TryAddItem(ch)
         Next
 
         ' check supplementary invalid characters for paths
         Dim invalidPath = Path.GetInvalidPathChars()
         For Each c As Char In invalidPath
             ' Path characters overlap the file-name set, so only the missing ones are added.
-            If Not InvalidChars.Contains(c) Then
-                InvalidChars.Add(c)
+            If Not InvalidChars.ContainsItem(c) Then
+                InvalidChars.TryAddItem(c)
             End If
         Next
 
         ' Tests:
-        Trace.Assert(InvalidChars.Contains("\"c))
-        Trace.Assert(InvalidChars.Contains("*"c))
-        Trace.Assert(InvalidChars.Contains("?"c))
-        Trace.Assert(InvalidChars.Contains(":"c))
-        Trace.Assert(InvalidChars.Contains("/"c))
-        Trace.Assert(InvalidChars.Contains("<"c))
-        Trace.Assert(InvalidChars.Contains(">"c))
-        Trace.Assert(InvalidChars.Contains("|"c))
+        Trace.Assert(InvalidChars.ContainsItem("\"c))
+        Trace.Assert(InvalidChars.ContainsItem("*"c))
+        Trace.Assert(InvalidChars.ContainsItem("?"c))
+        Trace.Assert(InvalidChars.ContainsItem(":"c))
+        Trace.Assert(InvalidChars.ContainsItem("/"c))
+        Trace.Assert(InvalidChars.ContainsItem("<"c))
+        Trace.Assert(InvalidChars.ContainsItem(">"c))
+        Trace.Assert(InvalidChars.ContainsItem("|"c))
 
         ' Valid letters
         Trace.Assert(Not IsAsciiLetter(64))
@@ -298,7 +298,7 @@ Friend Module Utilities
             End If
 
             ' Do not allow invalids based in the InvalidChars table
-            If InvalidChars.Contains(c) Then
+            If InvalidChars.ContainsItem(c) Then
                 sb.Append("_"c)
                 Continue For
             End If

@@ -362,6 +362,13 @@ Friend Module BinaryHelpers
         Return (an_FileSize / 1024 / 1024 / 1024).ToString("#,##0.0") & " GB"
     End Function
 
+    ''' <summary>
+    ''' A size in bytes as gigabytes (1024 ^ 3 bytes), with one decimal: 1610612736 gives "1.5".
+    ''' </summary>
+    Friend Function conv2giga(ByVal an_Size As Long) As String
+        Return (an_Size / 1024 / 1024 / 1024).ToString("#,##0.0")
+    End Function
+
     ' Get the string by char
     Friend Function BytesToStringFrom(ByVal ab_Array() As Byte, ByVal ai_Offset As Integer) As String
         Dim ls_Buffer As String = String.Empty

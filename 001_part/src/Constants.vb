@@ -1,0 +1,10 @@
+Friend Module Constants
+
+    ''' <summary>
+    ''' The disk that stands for no disk.
+    ''' </summary>
+    Friend Function EmptyDisk() As ErrorMode.DiskBase
+        Return New Setup.ProcessEntry()
+    End Function
+
+End Module
