@@ -56,7 +56,7 @@ Partial Class FormEnterKey
         '
         Me.MaskedTextLicenseKey.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(204, Byte))
         Me.MaskedTextLicenseKey.Location = New System.Drawing.Point(107, 140)
-        Me.MaskedTextLicenseKey.Mask = "AAA-NNN-AAA-##"
+        Me.MaskedTextLicenseKey.Mask = "AAA-000-AAA-##"
         Me.MaskedTextLicenseKey.Name = "MaskedTextLicenseKey"
         Me.MaskedTextLicenseKey.Size = New System.Drawing.Size(131, 23)
         Me.MaskedTextLicenseKey.TabIndex = 2

@@ -90,7 +90,9 @@ Public Class FormMain
     End Sub
 
     Private Sub BtnEnterKey_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnEnterKey.Click
-        My.Forms.FormEnterKey.ShowDialog(Me)
+        Using dialog As New FormEnterKey
+            dialog.ShowDialog(Me)
+        End Using
     End Sub
 
 End Class
