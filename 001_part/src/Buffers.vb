@@ -37,7 +37,7 @@ Friend Module Buffers
         End Function
 
         Friend Sub CopyFromStructure(ByVal obj As Object)
-            Trace.Assert(Marshal.SizeOf(obj) >= Bytes.Length)
+            Trace.Assert(Marshal.SizeOf(obj) <= Bytes.Length)
             BinaryHelpers.ReadStructure(Bytes, 0UI, CUInt(Marshal.SizeOf(obj)), obj)
         End Sub
 

@@ -167,8 +167,7 @@ Partial Module ErrorMode
                     Dim reads As Long = 0
                     Do
                         sector += candidate.Key
-                        LoadSectors(sector, CInt(candidate.Key), ReadCache)
-                        reads += 1
+                        If LoadSectors(sector, CInt(candidate.Key), ReadCache) Then reads += 1
                         Utilities.PumpEvents()
                         If ProgressDialog2.IsCancelRequested() Then
                             ' On cancel, the default size is restored and nothing is persisted.

@@ -308,6 +308,8 @@ Module Launcher
         ' The timer ticks every 5 s, so a list is published once 60 s have passed, which means
         ' every 60 to 65 s.
         If x.TotalSeconds < 60UI Then Return
+        ' Ticks during the scan return above.
+        LastWriteDate = current
 
         Dim t As New DiskIpcModule.DiskDescriptionList
         ' Probes disk indices 0 through 10. A missing or unreadable disk throws and is skipped, so

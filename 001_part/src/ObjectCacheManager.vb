@@ -125,6 +125,7 @@ Friend Module ObjectCacheManager
           NoCacheMode = True
 
           Entries.Clear()
+          History.Clear()
           Exit Sub
         End Try
       End If

@@ -91,7 +91,8 @@ Friend Module PersistentCache
     Private Sub SaveScope(ByVal scope As CacheScope, ByVal fileName As String)
         Try
             Dim formatter As New BinaryFormatter()
-            Using file As New FileStream(fileName, FileMode.Create)
+            ' The old file is overwritten only once the new data is serialized.
+            Using file As New FileStream(fileName, FileMode.OpenOrCreate)
                 Using memory As New MemoryStream()
                     formatter.Serialize(memory, mCache(scope))
                     Dim data As Byte() = New Byte(CInt(memory.Length - 1)) {}
@@ -99,6 +100,7 @@ Friend Module PersistentCache
                     memory.Read(data, 0, CInt(memory.Length))
                     Scramble(data)
                     file.Write(data, 0, data.Length)
+                    file.SetLength(data.Length)
                     file.Close()
                     memory.Close()
                 End Using

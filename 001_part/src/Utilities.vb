@@ -43,7 +43,7 @@ Friend Module Utilities
             Return (Math.Floor(TimeSpanToWrite.TotalDays / 7)).ToString() + ResourceStringReader.GetResourceString(-2003448057)
         ElseIf mTotalDays > 3.0 Then
             Return (Math.Floor(TimeSpanToWrite.TotalDays)).ToString() + ResourceStringReader.GetResourceString(-2003447815)
-        ElseIf mTotalDays = 1.0 Then
+        ElseIf mTotalDays >= 1.0 Then
             Return (Math.Floor(TimeSpanToWrite.TotalDays)).ToString() + ResourceStringReader.GetResourceString(-2003447827)
         ElseIf TimeSpanToWrite.TotalHours > 1.0 Then
             Return TimeSpanToWrite.TotalHours.ToString(ResourceStringReader.GetResourceString(-2003451101)) + ResourceStringReader.GetResourceString(-2003447834)
@@ -191,6 +191,7 @@ Friend Module Utilities
     '========================================================================
     Friend Sub OnFormClosedFade(ByVal sender As Object, ByVal e As FormClosedEventArgs)
         FadeOut(sender, Nothing)
+        mShowForms.RemoveItem(CType(sender, Form))
     End Sub
 
     Friend Sub FadeOut(ByVal sender As Object, ByVal e As EventArgs)
@@ -368,7 +369,9 @@ Friend Module Utilities
 
         ' set element by index
         Friend Sub SetKeyAt(ByVal Index As Integer, ByVal NewElementValue As T0)
-            mList.Keys.Item(Index) = NewElementValue
+            ' The keys stay sorted, so the new element takes its own place in the order.
+            RemoveKeyAt(Index)
+            AddKey(NewElementValue)
         End Sub
 
         ' remove element by value

@@ -43,7 +43,7 @@ Friend Module AppHelpers
         ElseIf as_TimeSpan.TotalDays > 3 Then
             Dim Days As Integer = Math.Floor(as_TimeSpan.TotalDays)
             Return Days.ToString & "d+"
-        ElseIf as_TimeSpan.TotalDays = 1 Then
+        ElseIf as_TimeSpan.TotalDays >= 1 Then
             Dim Days As Integer = Math.Floor(as_TimeSpan.TotalDays)
             Return Days.ToString & "d+"
         ElseIf as_TimeSpan.TotalHours > 1 Then
@@ -117,7 +117,7 @@ Friend Module AppHelpers
     ' Determines if a string is a proper advanced path
     Friend Function HasKnownPrefix(ByVal as_Text As String) As Boolean
         Const LongPathFolderHeader As String = "\\?\UnicodeUNC"
-        If Left(as_Text, 17).ToLower = LongPathFolderHeader Then Return True
+        If Left(as_Text, LongPathFolderHeader.Length).ToLower = LongPathFolderHeader.ToLower Then Return True
     End Function
 
     ' Graphical hourglass
@@ -149,6 +149,7 @@ Friend Module AppHelpers
 
     Friend Sub OnFormClosedFade(ByVal Sender As Object, ByVal e As FormClosedEventArgs)
         FadeOut(Sender, Nothing)
+        _FadedForms.RemoveItem(Sender)
     End Sub
 
     Friend Sub FadeOut(ByVal Sender As Object, ByVal e As EventArgs)
@@ -294,7 +295,9 @@ Friend Module AppHelpers
             Return Array_Items.Keys(an_Index)
         End Function
         Friend Sub SetKeyAt(ByVal an_Index As Integer, ByVal ao_Key As t_Key)
-            Array_Items.Keys(an_Index) = ao_Key
+            ' The keys stay sorted, so the new key takes its own place in the order.
+            RemoveKeyAt(an_Index)
+            AddKey(ao_Key)
         End Sub
         Friend Sub RemoveKey(ByVal at_Key As t_Key)
             Array_Items.Remove(at_Key)
@@ -432,8 +435,10 @@ Friend Module BinaryHelpers
         ' stay zero.
         Dim ll_Size As Integer = System.Runtime.InteropServices.Marshal.SizeOf(a_Struc)
         Dim lb_Buff(ll_Size - 1) As Byte
-        as_Stream.Read(lb_Buff, 0, ll_Size)
+        Dim ll_Read As Integer = as_Stream.Read(lb_Buff, 0, ll_Size)
         ReadStructure(lb_Buff, 0, ll_Size, a_Struc)
+        ' False tells the caller of a short read.
+        Return ll_Read = ll_Size
     End Function
 
     Friend Sub RunSelfTest()

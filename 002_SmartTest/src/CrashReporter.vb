@@ -304,9 +304,9 @@ Friend NotInheritable Class CrashReporter
 
             myVal = ConfigurationManager.AppSettings.Get(ResourceStrings.LookupString(-1790315163) & settingName)
 
-            ' A missing setting returns fallbackVal, not defaultVal.
+            ' A missing setting keeps defaultVal.
             If myVal = Nothing Then
-                Return fallbackVal
+                Return defaultVal
             End If
 
             myValLower = myVal.ToLower
@@ -521,7 +521,7 @@ Friend NotInheritable Class CrashReporter
 
                 Dim dialog As New ErrorReportForm()
 
-                Dim dialogStatus As DialogResult = DialogResult.OK
+                Dim dialogStatus As DialogResult = DialogResult.Cancel
 
                 Try
 
@@ -538,7 +538,7 @@ Friend NotInheritable Class CrashReporter
                 Catch
                 End Try
 
-                ' When ShowDialog throws, dialogStatus keeps its initial OK, so consent counts as
+                ' When ShowDialog throws, dialogStatus keeps its initial Cancel, so no consent is
                 ' given.
                 If s_requireConsent Then
                     If dialogStatus = DialogResult.OK Then
@@ -823,19 +823,19 @@ Friend NotInheritable Class CrashReporter
             Dim allProcessInfo As String
             allProcessInfo = _
                     FormatSectionHeader(ResourceStrings.LookupString(-1790316231)) & _
-                    FormatKeyValue(ResourceStrings.LookupString(-1790316269), theProcess.TotalProcessorTime.Milliseconds, ResourceStrings.LookupString(-1790314659)) & _
-                    FormatKeyValue(ResourceStrings.LookupString(-1790316180), theProcess.TotalProcessorTime.Hours, ResourceStrings.LookupString(-1790314659)) & _
-                    FormatKeyValue(ResourceStrings.LookupString(-1790316209), theProcess.UserProcessorTime.Milliseconds, ResourceStrings.LookupString(-1790314659)) & _
-                    FormatKeyValue(ResourceStrings.LookupString(-1790316119), theProcess.UserProcessorTime.Hours, ResourceStrings.LookupString(-1790314659)) & _
-                    FormatKeyValue(ResourceStrings.LookupString(-1790316151), theProcess.PrivilegedProcessorTime.Milliseconds, ResourceStrings.LookupString(-1790314659)) & _
-                    FormatKeyValue(ResourceStrings.LookupString(-1790316055), theProcess.PrivilegedProcessorTime.Hours, ResourceStrings.LookupString(-1790314659)) & _
+                    FormatKeyValue(ResourceStrings.LookupString(-1790316269), theProcess.TotalProcessorTime.TotalMilliseconds, ResourceStrings.LookupString(-1790314659)) & _
+                    FormatKeyValue(ResourceStrings.LookupString(-1790316180), theProcess.TotalProcessorTime.TotalHours, ResourceStrings.LookupString(-1790314659)) & _
+                    FormatKeyValue(ResourceStrings.LookupString(-1790316209), theProcess.UserProcessorTime.TotalMilliseconds, ResourceStrings.LookupString(-1790314659)) & _
+                    FormatKeyValue(ResourceStrings.LookupString(-1790316119), theProcess.UserProcessorTime.TotalHours, ResourceStrings.LookupString(-1790314659)) & _
+                    FormatKeyValue(ResourceStrings.LookupString(-1790316151), theProcess.PrivilegedProcessorTime.TotalMilliseconds, ResourceStrings.LookupString(-1790314659)) & _
+                    FormatKeyValue(ResourceStrings.LookupString(-1790316055), theProcess.PrivilegedProcessorTime.TotalHours, ResourceStrings.LookupString(-1790314659)) & _
                     FormatKeyValue(ResourceStrings.LookupString(-1790316081), theProcess.BasePriority, ResourceStrings.LookupString(-1790314659)) & _
                     FormatKeyValue(ResourceStrings.LookupString(-1790316501), CType(theProcess.PriorityClass, Integer), ResourceStrings.LookupString(-1790314659)) & _
                     FormatKeyValue(ResourceStrings.LookupString(-1790316538), theProcess.Responding.ToString, ResourceStrings.LookupString(-1790314659)) & _
                     FormatKeyValue(ResourceStrings.LookupString(-1790316447), theProcess.StartTime.ToString, ResourceStrings.LookupString(-1790314659)) & _
-                    FormatKeyValue(ResourceStrings.LookupString(-1790316424), (Now - theProcess.StartTime).Seconds, ResourceStrings.LookupString(-1790314659)) & _
-                    FormatKeyValue(ResourceStrings.LookupString(-1790316451), (Now - theProcess.StartTime).Hours, ResourceStrings.LookupString(-1790314659)) & _
-                    FormatKeyValue(ResourceStrings.LookupString(-1790316356), (Now - theProcess.StartTime).Days, ResourceStrings.LookupString(-1790314659)) & _
+                    FormatKeyValue(ResourceStrings.LookupString(-1790316424), (Now - theProcess.StartTime).TotalSeconds, ResourceStrings.LookupString(-1790314659)) & _
+                    FormatKeyValue(ResourceStrings.LookupString(-1790316451), (Now - theProcess.StartTime).TotalHours, ResourceStrings.LookupString(-1790314659)) & _
+                    FormatKeyValue(ResourceStrings.LookupString(-1790316356), (Now - theProcess.StartTime).TotalDays, ResourceStrings.LookupString(-1790314659)) & _
                     CreateStringProcessStartInfo(theProcess.StartInfo) & _
                     CreateStringThreads(theProcess)
 
@@ -864,13 +864,13 @@ Friend NotInheritable Class CrashReporter
                     FormatKeyValue(ResourceStrings.LookupString(-1790316332) & (i + 1).ToString, objThread.BasePriority, ResourceStrings.LookupString(-1790314659)) & _
                     FormatKeyValue(ResourceStrings.LookupString(-1790312655) & (i + 1).ToString, objThread.CurrentPriority, ResourceStrings.LookupString(-1790314659)) & _
                     FormatKeyValue(ResourceStrings.LookupString(-1790312689) & (i + 1).ToString, CType(objThread.PriorityLevel, Integer), ResourceStrings.LookupString(-1790314659)) & _
-                    FormatKeyValue(ResourceStrings.LookupString(-1790312597) & (i + 1).ToString, objThread.TotalProcessorTime.Milliseconds, ResourceStrings.LookupString(-1790314659)) & _
-                    FormatKeyValue(ResourceStrings.LookupString(-1790312627) & (i + 1).ToString, objThread.UserProcessorTime.Milliseconds, ResourceStrings.LookupString(-1790314659)) & _
-                    FormatKeyValue(ResourceStrings.LookupString(-1790312532) & (i + 1).ToString, objThread.PrivilegedProcessorTime.Milliseconds, ResourceStrings.LookupString(-1790314659)) & _
+                    FormatKeyValue(ResourceStrings.LookupString(-1790312597) & (i + 1).ToString, objThread.TotalProcessorTime.TotalMilliseconds, ResourceStrings.LookupString(-1790314659)) & _
+                    FormatKeyValue(ResourceStrings.LookupString(-1790312627) & (i + 1).ToString, objThread.UserProcessorTime.TotalMilliseconds, ResourceStrings.LookupString(-1790314659)) & _
+                    FormatKeyValue(ResourceStrings.LookupString(-1790312532) & (i + 1).ToString, objThread.PrivilegedProcessorTime.TotalMilliseconds, ResourceStrings.LookupString(-1790314659)) & _
                     FormatKeyValue(ResourceStrings.LookupString(-1790312555) & (i + 1).ToString, objThread.StartAddress.ToString, ResourceStrings.LookupString(-1790314659)) & _
                     FormatKeyValue(ResourceStrings.LookupString(-1790312466) & (i + 1).ToString, objThread.StartTime.ToString, ResourceStrings.LookupString(-1790314659)) & _
                     FormatKeyValue(ResourceStrings.LookupString(-1790312506) & (i + 1).ToString, CType(objThread.ThreadState, Integer), ResourceStrings.LookupString(-1790314659)) & _
-                    FormatKeyValue(ResourceStrings.LookupString(-1790312485) & (i + 1).ToString, (Now - objThread.StartTime).Milliseconds, ResourceStrings.LookupString(-1790314659))
+                    FormatKeyValue(ResourceStrings.LookupString(-1790312485) & (i + 1).ToString, (Now - objThread.StartTime).TotalMilliseconds, ResourceStrings.LookupString(-1790314659))
 
             ' grab additional details IF thread is in a wait state
             If objThread.ThreadState = System.Diagnostics.ThreadState.Wait Then
@@ -1004,6 +1004,8 @@ Friend NotInheritable Class CrashReporter
                     Exit For
                 End If
             Next
+            results.Dispose()
+            searcher.Dispose()
 
             searcher = New ManagementObjectSearcher(ResourceStrings.LookupString(-1790313499))
             results = searcher.Get
@@ -1013,6 +1015,8 @@ Friend NotInheritable Class CrashReporter
                     Exit For
                 End If
             Next
+            results.Dispose()
+            searcher.Dispose()
 
             searcher = New ManagementObjectSearcher(ResourceStrings.LookupString(-1790313513))
             results = searcher.Get
@@ -1022,6 +1026,7 @@ Friend NotInheritable Class CrashReporter
                     Exit For
                 End If
             Next
+            results.Dispose()
 
             searcher.Dispose()
             searcher = Nothing
@@ -1067,6 +1072,7 @@ Friend NotInheritable Class CrashReporter
                 allHardware &= FormatKeyValue(ResourceStrings.LookupString(-1790313888), managementObj(ResourceStrings.LookupString(-1790313581)).ToString, ResourceStrings.LookupString(-1790314659))
                 Exit For
             Next
+            results.Dispose()
 
             searcher.Dispose()
             searcher = Nothing
@@ -1104,6 +1110,7 @@ Friend NotInheritable Class CrashReporter
                       FormatKeyValue(ResourceStrings.LookupString(-1790314122), managementObj(ResourceStrings.LookupString(-1790314158)).ToString, ResourceStrings.LookupString(-1790314659))
             Exit For
         Next
+        results.Dispose()
 
         searcher.Dispose()
         searcher = Nothing
