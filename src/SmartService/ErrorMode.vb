@@ -209,7 +209,7 @@ Partial Module ErrorMode
             ' 825,032,704.
             Dim low As UInteger = CUInt(offset Mod 4294967296L)
             Dim high As UInteger = CUInt(offset \ 4294967296L)
-            Dim result As UInteger = NativeMethods.SetFilePointer(Handle, low, high, SmartTest.NativeMethods.SeekOrigin2.FileBegin)
+            Dim result As UInteger = NativeMethods.SetFilePointer(Handle, low, high, MoveMethod.FileBegin)
             ' SetFilePointer returns the new low part and writes the new high part back into high.
             ' Both must match the request, or the seek is treated as failed.
             If result <> low Then

@@ -80,7 +80,7 @@ Module Launcher
                 Try
                     m_hFileMappingObject = CUInt(CInt(NativeMethods.CreateFileMappingW(UInt32.MaxValue, _
                         IntPtr.Zero, _
-                        SmartTest.NativeMethods.SecurityAttributes.PageExecuteReadWrite, 0UI, _
+                        SmartTest.NativeMethods.FileMappingProtection.PageExecuteReadWrite, 0UI, _
                         CUInt(ipc_text.Length), "ipc_textString")))
                     Diagnostics.Trace.Assert(m_hFileMappingObject <> 0UI _
                                              , System.Runtime.InteropServices.Marshal.GetLastWin32Error())

@@ -11,7 +11,7 @@ Partial Module NativeMethods
     End Function
 
     <DllImport("kernel32.dll", EntryPoint:="CreateFileMappingW", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Friend Function CreateFileMappingW(ByVal file As UInteger, ByVal attributes As IntPtr, ByVal protect As SmartTest.NativeMethods.SecurityAttributes, ByVal maximumSizeHigh As UInteger, ByVal maximumSizeLow As UInteger, ByVal name As String) As IntPtr
+    Friend Function CreateFileMappingW(ByVal file As UInteger, ByVal attributes As IntPtr, ByVal protect As FileMappingProtection, ByVal maximumSizeHigh As UInteger, ByVal maximumSizeLow As UInteger, ByVal name As String) As IntPtr
     End Function
 
     ''' <summary>
@@ -66,7 +66,7 @@ Partial Module NativeMethods
     ''' the new position.
     ''' </summary>
     <DllImport("kernel32.dll", EntryPoint:="SetFilePointer", SetLastError:=True)>
-    Friend Function SetFilePointer(ByVal file As UInteger, ByVal distanceToMove As UInteger, ByRef distanceToMoveHigh As UInteger, ByVal method As SmartTest.NativeMethods.SeekOrigin2) As UInteger
+    Friend Function SetFilePointer(ByVal file As UInteger, ByVal distanceToMove As UInteger, ByRef distanceToMoveHigh As UInteger, ByVal method As MoveMethod) As UInteger
     End Function
 
     <DllImport("kernel32.dll", EntryPoint:="CreateDirectoryW", ExactSpelling:=True, CharSet:=CharSet.Unicode, SetLastError:=True)>

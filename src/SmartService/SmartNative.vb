@@ -977,7 +977,7 @@ Friend Module SmartNative
             Dim lowPart As UInteger = CUInt(position Mod 4294967296L)
             Dim highPart As UInteger = CUInt(position \ 4294967296L)
 
-            Dim newLowPart As UInteger = NativeMethods.SetFilePointer(Handle, lowPart, highPart, SmartTest.NativeMethods.SeekOrigin2.FileBegin)
+            Dim newLowPart As UInteger = NativeMethods.SetFilePointer(Handle, lowPart, highPart, SmartTest.NativeMethods.MoveMethod.FileBegin)
             ' No write happens unless the position reached matches the requested one in both
             ' halves.
             If newLowPart <> lowPart Then

@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 Friend Module NativeMethods
 
     ' Page protection flags for file mappings
-    Friend Enum SecurityAttributes As UInteger
+    Friend Enum FileMappingProtection As UInteger
         ''' <summary>
         ''' These are the Win32 PAGE_* protection constants, passed as flProtect to
         ''' CreateFileMappingW.
@@ -18,7 +18,7 @@ Friend Module NativeMethods
     ''' <summary>
     ''' Values match the FILE_BEGIN, FILE_CURRENT and FILE_END move methods of SetFilePointer.
     ''' </summary>
-    Friend Enum SeekOrigin2 As UInteger
+    Friend Enum MoveMethod As UInteger
         FileBegin = 0
         FileCurrent = 1
         FileEnd = 2
@@ -59,7 +59,7 @@ Friend Module NativeMethods
     ''' Zero for both size halves maps the whole current file; failure returns IntPtr.Zero.
     ''' </summary>
     <DllImport("kernel32.dll", EntryPoint:="CreateFileMappingW", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Friend Function CreateFileMappingW(ByVal hFile As UInteger, ByVal lpAttributes As IntPtr, ByVal flProtect As SecurityAttributes, ByVal dwMaximumSizeHigh As UInteger, ByVal dwMaximumSizeLow As UInteger, ByVal lpName As String) As IntPtr
+    Friend Function CreateFileMappingW(ByVal hFile As UInteger, ByVal lpAttributes As IntPtr, ByVal flProtect As FileMappingProtection, ByVal dwMaximumSizeHigh As UInteger, ByVal dwMaximumSizeLow As UInteger, ByVal lpName As String) As IntPtr
     End Function
 
     ''' <summary>
@@ -114,7 +114,7 @@ Friend Module NativeMethods
     ''' back.
     ''' </summary>
     <DllImport("kernel32.dll", EntryPoint:="SetFilePointer", SetLastError:=True)>
-    Friend Function SetFilePointer(ByVal hFile As UInteger, ByVal lDistanceToMove As UInteger, ByRef lpDistanceToMoveHigh As UInteger, ByVal dwMoveMethod As SeekOrigin2) As UInteger
+    Friend Function SetFilePointer(ByVal hFile As UInteger, ByVal lDistanceToMove As UInteger, ByRef lpDistanceToMoveHigh As UInteger, ByVal dwMoveMethod As MoveMethod) As UInteger
     End Function
 
     ''' <summary>
