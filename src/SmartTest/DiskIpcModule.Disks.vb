@@ -32,9 +32,9 @@ Partial Module DiskIpcModule
     Public Overrides Function ToString() As String
       Dim sb As String
       sb = Timestamp.Ticks.ToString + RS
-      For Each l_ As DiskDescription In Disks
+      For Each disk As DiskDescription In Disks
         ' Disk text is RS-separated, so LS must differ from RS, and no field may contain either.
-        sb &= l_.ToString + LS
+        sb &= disk.ToString + LS
       Next
       Return sb
     End Function
@@ -159,16 +159,21 @@ Partial Module DiskIpcModule
   End Class
 
 
-  Private wb As Mutex = Nothing
+  ''' <summary>
+  ''' The name of the disk mutex. SmartTest and SmartService both open the mutex by this name.
+  ''' </summary>
+  Friend Const DiskMutexName As String = "Global\SmartTestDiskMutex"
+
+  Private diskMutex As Mutex = Nothing
 
   Friend Sub AcquireLock()
     ' Waits without timeout. CreateMutex must run first, and the same thread must call
     ' ReleaseLock.
-    wb.WaitOne(-1, False)
+    diskMutex.WaitOne(-1, False)
   End Sub
 
   Friend Sub ReleaseLock()
-    wb.ReleaseMutex()
+    diskMutex.ReleaseMutex()
   End Sub
 
   Friend Sub CreateMutex()
@@ -180,7 +185,7 @@ Partial Module DiskIpcModule
     Dim created As Boolean
     ' If the mutex already exists, the existing one is opened and the security argument has no
     ' effect.
-    wb = New Mutex(False, U.GY, created, m)
+    diskMutex = New Mutex(False, DiskMutexName, created, m)
 
     DebugLog.LogMessage(m.GetSecurityDescriptorSddlForm(AccessControlSections.All))
 
