@@ -3,7 +3,7 @@ Friend Module Constants
     ''' <summary>
     ''' The disk that stands for no disk.
     ''' </summary>
-    Friend Function EmptyDisk() As ErrorMode.DiskBase
+    Friend Function EmptyDisk() As DiskAccess.DiskBase
         Return New Setup.ProcessEntry()
     End Function
 

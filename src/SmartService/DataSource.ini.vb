@@ -7,7 +7,7 @@ Imports System.Runtime.InteropServices.Marshal
 Friend Module Setup
 
     Public Class ProcessEntry
-        Inherits ErrorMode.DiskBase
+        Inherits DiskAccess.DiskBase
 
         Friend DisplayName As String = String.Empty
         Friend Company As String = String.Empty
@@ -138,22 +138,22 @@ Friend Module Setup
         End Sub
 
 #Region "Data Source Status"
-        Friend Overrides Function GetBusType() As ErrorMode.DiskBusType
+        Friend Overrides Function GetBusType() As DiskAccess.DiskBusType
             ' Worst status wins. A leaf without a source or with TotalError returns at once.
             ' MildError sticks for the rest of the loop. No leaves means Success.
-            Dim Status As ErrorMode.DiskBusType = ErrorMode.DiskBusType.Success
+            Dim Status As DiskAccess.DiskBusType = DiskAccess.DiskBusType.Success
 
             Dim mTracked As New List(Of SchemeLoader.LeafNode)()
             Stream.GatherLeaves(mTracked)
 
             For Each TrackRange As SchemeLoader.LeafNode In mTracked
                 If TrackRange._source Is Nothing Then
-                    Return ErrorMode.DiskBusType.TotalError
+                    Return DiskAccess.DiskBusType.TotalError
                 End If
-                If TrackRange._source.GetBusType() = ErrorMode.DiskBusType.TotalError Then
-                    Return ErrorMode.DiskBusType.TotalError
-                ElseIf TrackRange._source.GetBusType() = ErrorMode.DiskBusType.MildError Then
-                    Status = ErrorMode.DiskBusType.MildError
+                If TrackRange._source.GetBusType() = DiskAccess.DiskBusType.TotalError Then
+                    Return DiskAccess.DiskBusType.TotalError
+                ElseIf TrackRange._source.GetBusType() = DiskAccess.DiskBusType.MildError Then
+                    Status = DiskAccess.DiskBusType.MildError
                 End If
             Next
             Return Status
@@ -175,20 +175,20 @@ Friend Module Setup
             If mTracked.Count > 1 Then
                 mType = 1
             End If
-            If GetBusType() = ErrorMode.DiskBusType.TotalError Then
+            If GetBusType() = DiskAccess.DiskBusType.TotalError Then
                 mType = mType + 4
             End If
             Return mType
         End Function
 
-        Friend Overrides Function GetDiskFormat() As ErrorMode.DiskFormat
+        Friend Overrides Function GetDiskFormat() As DiskAccess.DiskFormat
             If GetMediaTypeName() = String.Empty Then
-                Return ErrorMode.DiskFormat.Device
+                Return DiskAccess.DiskFormat.Device
             End If
-            Return ErrorMode.DiskFormat.Volume
+            Return DiskAccess.DiskFormat.Volume
         End Function
 
-        Friend Overrides Function GetMediaType() As ErrorMode.DiskBase.DiskMediaType
+        Friend Overrides Function GetMediaType() As DiskAccess.DiskBase.DiskMediaType
             Dim mTracked As New List(Of SchemeLoader.LeafNode)()
             Stream.GatherLeaves(mTracked)
 
@@ -199,7 +199,7 @@ Friend Module Setup
                     Return TrackRange._source.GetMediaType()
                 End If
             Next
-            Return ErrorMode.DiskBase.DiskMediaType.Unknown
+            Return DiskAccess.DiskBase.DiskMediaType.Unknown
         End Function
 #End Region
 

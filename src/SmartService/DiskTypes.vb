@@ -1,4 +1,4 @@
-Partial Module ErrorMode
+Partial Module DiskAccess
 
     Friend Enum DiskBusType
         Unknown

@@ -8,7 +8,7 @@ Friend Module ListViewCache
   ''' Contains all the known disks
   ''' </summary>
   ''' <remarks></remarks>
-  Friend _cachedItems As SortedList(Of Integer, ErrorMode.DiskBase) = New SortedList(Of Integer, ErrorMode.DiskBase)
+  Friend _cachedItems As SortedList(Of Integer, DiskAccess.DiskBase) = New SortedList(Of Integer, DiskAccess.DiskBase)
 
   ''' <summary>
   ''' Try to open the physical disks 0 to 255 and store each one that opens.
@@ -52,7 +52,7 @@ Friend Module ListViewCache
     Dim newID As Integer = -100
     For Each Item As ListViewItem In list.Items
       If TypeOf Item.Tag Is FileDisk Then
-        _cachedItems.Add(newID, DirectCast(Item.Tag, ErrorMode.DiskBase))
+        _cachedItems.Add(newID, DirectCast(Item.Tag, DiskAccess.DiskBase))
         newID -= 1
       Else
         ' mark this item for deletion
@@ -62,7 +62,7 @@ Friend Module ListViewCache
     'remove all items that are not file disks, disposing of their disk first
     While lstItems.Count > 0
       Dim Item As ListViewItem = lstItems.Dequeue
-      DirectCast(Item.Tag, ErrorMode.DiskBase).Dispose()
+      DirectCast(Item.Tag, DiskAccess.DiskBase).Dispose()
       list.Items.Remove(Item)
     End While
 

@@ -9,9 +9,9 @@ Friend Module ObjectCacheManager
   ''' not be Nothing, because TrimHistory indexes Entries by it.
   ''' </summary>
   Private Class CacheKey
-    Friend Owner As ErrorMode.DiskBase
+    Friend Owner As DiskAccess.DiskBase
     Friend Key As Long
-    Public Sub New(ByVal ownerDisk As ErrorMode.DiskBase, ByVal entryKey As Long)
+    Public Sub New(ByVal ownerDisk As DiskAccess.DiskBase, ByVal entryKey As Long)
       System.Diagnostics.Trace.Assert(ownerDisk IsNot Nothing)
       Me.Owner = ownerDisk
       Me.Key = entryKey
@@ -22,7 +22,7 @@ Friend Module ObjectCacheManager
   ''' Maps a disk and a key (int64) to its data
   ''' </summary>
   ''' <remarks></remarks>
-  Private Entries As New Dictionary(Of ErrorMode.DiskBase, Dictionary(Of Long, Buffers.DataBuffer))
+  Private Entries As New Dictionary(Of DiskAccess.DiskBase, Dictionary(Of Long, Buffers.DataBuffer))
 
   ''' <summary>
   ''' Keeps track of when entries were added in order to remove them when there is a memory shortage.
@@ -62,7 +62,7 @@ Friend Module ObjectCacheManager
   ''' <param name="key"></param>
   ''' <returns></returns>
   ''' <remarks></remarks>
-  Friend Function TryGetEntry(ByVal disk As ErrorMode.DiskBase, ByVal key As Long, ByRef outputArgument As Buffers.DataBuffer) As Boolean
+  Friend Function TryGetEntry(ByVal disk As DiskAccess.DiskBase, ByVal key As Long, ByRef outputArgument As Buffers.DataBuffer) As Boolean
 
     'when nothing is found the shared buffer is returned
     outputArgument = Buffers.SharedBuffer
@@ -81,7 +81,7 @@ Friend Module ObjectCacheManager
 
   End Function
 
-  Friend Function ContainsEntry(ByVal disk As ErrorMode.DiskBase, ByVal key As Long) As Boolean
+  Friend Function ContainsEntry(ByVal disk As DiskAccess.DiskBase, ByVal key As Long) As Boolean
     'in no cache mode the cache stores nothing
     If NoCacheMode Then Return False
 
@@ -102,7 +102,7 @@ Friend Module ObjectCacheManager
   ''' <param name="key"></param>
   ''' <param name="data"></param>
   ''' <remarks></remarks>
-  Friend Sub AddEntry(ByVal disk As ErrorMode.DiskBase, ByVal key As Long, ByVal data As Buffers.DataBuffer)
+  Friend Sub AddEntry(ByVal disk As DiskAccess.DiskBase, ByVal key As Long, ByVal data As Buffers.DataBuffer)
 
     'When no cache mode is on the cache stores nothing
     If NoCacheMode Then Exit Sub

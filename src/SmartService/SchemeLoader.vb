@@ -58,9 +58,9 @@ Module SchemeLoader
     ''' first four characters match the device prefix opens a physical disk or a process entry;
     ''' anything else is opened as a file path.
     ''' </summary>
-    Friend Function ParseSource(ByVal path As String) As ErrorMode.DiskBase
+    Friend Function ParseSource(ByVal path As String) As DiskAccess.DiskBase
 
-        Dim source As ErrorMode.DiskBase = Nothing
+        Dim source As DiskAccess.DiskBase = Nothing
 
         ' In Visual Basic a Nothing string also compares equal to String.Empty, so a missing id
         ' takes this branch as well.
@@ -327,7 +327,7 @@ Module SchemeLoader
                     End If
                 Next
 
-                Dim n1 As ErrorMode.DiskBase
+                Dim n1 As DiskAccess.DiskBase
                 n1 = ParseSource(id)
 
                 If n1 Is Nothing Then
@@ -1301,10 +1301,10 @@ Module SchemeLoader
         Private offset As Long
         Private size As Long
 
-        Friend _source As ErrorMode.DiskBase = Nothing
+        Friend _source As DiskAccess.DiskBase = Nothing
 
 
-        Friend Sub New(ByVal offset1 As Long, ByVal size1 As Long, ByVal file1 As ErrorMode.DiskBase)
+        Friend Sub New(ByVal offset1 As Long, ByVal size1 As Long, ByVal file1 As DiskAccess.DiskBase)
             Me.offset = offset1
             Me.size = size1
             Trace.Assert(Me.size > 0)

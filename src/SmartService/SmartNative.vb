@@ -42,14 +42,14 @@ Friend Module SmartNative
     End Class
 
     Friend NotInheritable Class PhysicalDisk
-        Inherits ErrorMode.DiskBase
+        Inherits DiskAccess.DiskBase
 
         Private mModel As String = String.Empty
         Private mRevision As String = String.Empty
         Friend SerialNumber As String = String.Empty
         Private mVendor As String = String.Empty
-        Private mMediaType As ErrorMode.DiskBase.DiskMediaType = ErrorMode.DiskBase.DiskMediaType.Unknown
-        Protected DiskType As ErrorMode.DiskBusType = ErrorMode.DiskBusType.Unknown
+        Private mMediaType As DiskAccess.DiskBase.DiskMediaType = DiskAccess.DiskBase.DiskMediaType.Unknown
+        Protected DiskType As DiskAccess.DiskBusType = DiskAccess.DiskBusType.Unknown
         Private mDeviceNumber As String = String.Empty
         Friend Version As String = String.Empty
         Private mWriteBuffer As IntPtr = IntPtr.Zero
@@ -243,11 +243,11 @@ Friend Module SmartNative
 
         End Function
 
-        Friend Overrides Function GetBusType() As ErrorMode.DiskBusType
+        Friend Overrides Function GetBusType() As DiskAccess.DiskBusType
             Return DiskType
         End Function
 
-        Friend Overrides Function GetMediaType() As ErrorMode.DiskBase.DiskMediaType
+        Friend Overrides Function GetMediaType() As DiskAccess.DiskBase.DiskMediaType
             Return mMediaType
         End Function
 
@@ -365,9 +365,9 @@ Friend Module SmartNative
                         End If
 
                         Try
-                            mMediaType = CType(descriptor.Spare, ErrorMode.DiskBase.DiskMediaType)
+                            mMediaType = CType(descriptor.Spare, DiskAccess.DiskBase.DiskMediaType)
                         Catch ex As Exception
-                            mMediaType = ErrorMode.DiskBase.DiskMediaType.Unknown
+                            mMediaType = DiskAccess.DiskBase.DiskMediaType.Unknown
                         End Try
 
                         Logger.Log(ResourceStringReader.GetResourceString(-2003450299))
@@ -404,9 +404,9 @@ Friend Module SmartNative
                     ' fails, DiskType stays Unknown. DiskType, returned by GetBusType, carries
                     ' this health state.
                     If Marshal.ReadInt32(outputPtr, 0) = 0 Then
-                        DiskType = ErrorMode.DiskBusType.Healthy
+                        DiskType = DiskAccess.DiskBusType.Healthy
                     Else
-                        DiskType = ErrorMode.DiskBusType.FailurePredicted
+                        DiskType = DiskAccess.DiskBusType.FailurePredicted
                     End If
 
                 End If
@@ -594,119 +594,119 @@ Friend Module SmartNative
             ' Capabilities were reset to 0 just above, so only bits set in this identify data
             ' remain.
             If (words(76) And &H100) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.NCQ
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.NCQ
             End If
 
             If (words(76) And &H400) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.PhyEvents
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.PhyEvents
             End If
 
             If (words(76) And &H1000) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.NcqPriority
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.NcqPriority
             End If
 
             If (words(48) And &H1) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.TrustedComputing
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.TrustedComputing
             End If
 
             If (words(78) And &H40) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.SoftwareSettingsPreservation
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.SoftwareSettingsPreservation
             End If
 
             If (words(82) And &H400) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.HostProtectedArea
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.HostProtectedArea
             End If
 
             If (words(82) And &H40) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.ReadLookAhead
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.ReadLookAhead
             End If
 
             If (words(82) And &H20) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.VolatileWriteCache
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.VolatileWriteCache
             End If
 
             If (words(82) And &H2) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.Security
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.Security
             End If
 
             If (words(82) And &H1) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.SMART
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.SMART
             End If
 
             If (words(83) And &H1) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.DownloadMicrocode
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.DownloadMicrocode
             End If
 
             If (words(83) And &H2) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.TCQ
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.TCQ
             End If
 
             If (words(83) And &H4) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.CfaFeatureSet
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.CfaFeatureSet
             End If
 
             If (words(83) And &H8) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.AdvancedPowerManagement
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.AdvancedPowerManagement
             End If
 
             If (words(83) And &H20) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.PowerOnInStandby
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.PowerOnInStandby
             End If
 
             If (words(83) And &H200) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.AcousticManagement
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.AcousticManagement
             End If
 
             If (words(83) And &H400) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.Lba48
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.Lba48
             End If
 
             If (words(83) And &H800) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.DeviceConfigurationOverlay
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.DeviceConfigurationOverlay
             End If
 
             If (words(84) And &H20) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.GplFeatureSet
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.GplFeatureSet
             End If
 
             If (words(84) And &H10) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.Streaming
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.Streaming
             End If
 
             If (words(59) And &H1000) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.Sanitize
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.Sanitize
             End If
 
             If (words(69) And &H8000) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.CFast
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.CFast
             End If
 
             If (words(87) And &H100) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.WorldWideName
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.WorldWideName
             End If
 
             If (words(87) And &H8) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.MediaCardPassThrough
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.MediaCardPassThrough
             End If
 
             If (words(119) And &H80) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.ExtendedPowerConditions
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.ExtendedPowerConditions
             End If
 
             If (words(119) And &H40) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.ExtendedStatusReporting
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.ExtendedStatusReporting
             End If
 
             If (words(119) And &H20) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.FreeFallControl
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.FreeFallControl
             End If
 
             If (words(119) And &H2) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.WriteReadVerify
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.WriteReadVerify
             End If
 
             If (words(169) And &H1) <> 0 Then
-                Info.Capabilities = Info.Capabilities Or ErrorMode.DiskCapabilities.TRIM
+                Info.Capabilities = Info.Capabilities Or DiskAccess.DiskCapabilities.TRIM
             End If
 
             ' Queue depth
@@ -726,19 +726,19 @@ Friend Module SmartNative
             Select Case words(168) And 15
                 ' Only the low 4 bits count; values 6 to 15 fall to Unknown.
                 Case 0
-                    Info.FormFactor = ErrorMode.FormFactor.NotReported
+                    Info.FormFactor = DiskAccess.FormFactor.NotReported
                 Case 1
-                    Info.FormFactor = ErrorMode.FormFactor.Inch5Point25
+                    Info.FormFactor = DiskAccess.FormFactor.Inch5Point25
                 Case 2
-                    Info.FormFactor = ErrorMode.FormFactor.Inch3Point5
+                    Info.FormFactor = DiskAccess.FormFactor.Inch3Point5
                 Case 3
-                    Info.FormFactor = ErrorMode.FormFactor.Inch2Point5
+                    Info.FormFactor = DiskAccess.FormFactor.Inch2Point5
                 Case 4
-                    Info.FormFactor = ErrorMode.FormFactor.Inch1Point8
+                    Info.FormFactor = DiskAccess.FormFactor.Inch1Point8
                 Case 5
-                    Info.FormFactor = ErrorMode.FormFactor.Ff_Small
+                    Info.FormFactor = DiskAccess.FormFactor.Ff_Small
                 Case Else
-                    Info.FormFactor = ErrorMode.FormFactor.Unknown
+                    Info.FormFactor = DiskAccess.FormFactor.Unknown
             End Select
 
             ' Non-volatile cache size
@@ -753,7 +753,7 @@ Friend Module SmartNative
             Info.RotationRate = words(217)
 
             ' Logs every defined flag, with one suffix when set and another when not.
-            For Each capability As ErrorMode.DiskCapabilities In [Enum].GetValues(GetType(ErrorMode.DiskCapabilities))
+            For Each capability As DiskAccess.DiskCapabilities In [Enum].GetValues(GetType(DiskAccess.DiskCapabilities))
                 If (Info.Capabilities And capability) <> 0 Then
                     Logger.Log(capability.ToString() & ResourceStringReader.GetResourceString(-2003449909))
                 Else
@@ -785,7 +785,7 @@ Friend Module SmartNative
             ' Size is always computed with 512 bytes per sector.
             Dim sizeText As String = BinaryHelpers.FormatByteSize(GetSectorCount() * 512L)
 
-            If DiskType = ErrorMode.DiskBusType.FailurePredicted Then
+            If DiskType = DiskAccess.DiskBusType.FailurePredicted Then
                 sizeText &= ResourceStringReader.GetResourceString(-2003450865)
             End If
 
@@ -814,7 +814,7 @@ Friend Module SmartNative
                 index = 0
             End If
 
-            If GetBusType() = ErrorMode.DiskBusType.FailurePredicted Then
+            If GetBusType() = DiskAccess.DiskBusType.FailurePredicted Then
                 index += 4
             End If
 
@@ -822,13 +822,13 @@ Friend Module SmartNative
 
         End Function
 
-        Friend Overrides Function GetDiskFormat() As ErrorMode.DiskFormat
+        Friend Overrides Function GetDiskFormat() As DiskAccess.DiskFormat
 
             ' Formatted is decided only by whether the media type name is non-empty.
             If GetMediaTypeName() = String.Empty Then
-                Return ErrorMode.DiskFormat.Unformatted
+                Return DiskAccess.DiskFormat.Unformatted
             End If
-            Return ErrorMode.DiskFormat.Formatted
+            Return DiskAccess.DiskFormat.Formatted
 
         End Function
 

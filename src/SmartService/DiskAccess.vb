@@ -1,6 +1,6 @@
 Imports System.Runtime.InteropServices
 
-Partial Module ErrorMode
+Partial Module DiskAccess
 
     ''' <summary>
     ''' Declare without Ansi or Unicode marshals strings as ANSI, but this call takes only an
