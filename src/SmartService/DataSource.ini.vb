@@ -138,22 +138,22 @@ Friend Module Setup
         End Sub
 
 #Region "Data Source Status"
-        Friend Overrides Function GetBusType() As DiskAccess.DiskBusType
+        Friend Overrides Function GetStatus() As DiskAccess.DiskStatus
             ' Worst status wins. A leaf without a source or with TotalError returns at once.
             ' MildError sticks for the rest of the loop. No leaves means Success.
-            Dim Status As DiskAccess.DiskBusType = DiskAccess.DiskBusType.Success
+            Dim Status As DiskAccess.DiskStatus = DiskAccess.DiskStatus.Success
 
             Dim mTracked As New List(Of SchemeLoader.LeafNode)()
             Stream.GatherLeaves(mTracked)
 
             For Each TrackRange As SchemeLoader.LeafNode In mTracked
                 If TrackRange._source Is Nothing Then
-                    Return DiskAccess.DiskBusType.TotalError
+                    Return DiskAccess.DiskStatus.TotalError
                 End If
-                If TrackRange._source.GetBusType() = DiskAccess.DiskBusType.TotalError Then
-                    Return DiskAccess.DiskBusType.TotalError
-                ElseIf TrackRange._source.GetBusType() = DiskAccess.DiskBusType.MildError Then
-                    Status = DiskAccess.DiskBusType.MildError
+                If TrackRange._source.GetStatus() = DiskAccess.DiskStatus.TotalError Then
+                    Return DiskAccess.DiskStatus.TotalError
+                ElseIf TrackRange._source.GetStatus() = DiskAccess.DiskStatus.MildError Then
+                    Status = DiskAccess.DiskStatus.MildError
                 End If
             Next
             Return Status
@@ -175,7 +175,7 @@ Friend Module Setup
             If mTracked.Count > 1 Then
                 mType = 1
             End If
-            If GetBusType() = DiskAccess.DiskBusType.TotalError Then
+            If GetStatus() = DiskAccess.DiskStatus.TotalError Then
                 mType = mType + 4
             End If
             Return mType

@@ -59,7 +59,7 @@ Partial Module DiskAccess
 
         Friend MustOverride Function GetDiskFormat() As DiskFormat
         Friend MustOverride Function GetMediaType() As DiskMediaType
-        Friend MustOverride Function GetBusType() As DiskBusType
+        Friend MustOverride Function GetStatus() As DiskStatus
         Friend MustOverride Function GetImageIndex() As Integer
         Friend MustOverride Function GetFilePath() As String
 

@@ -1,6 +1,6 @@
 Partial Module DiskAccess
 
-    Friend Enum DiskBusType
+    Friend Enum DiskStatus
         Unknown
         Healthy
         FailurePredicted

@@ -29,8 +29,8 @@ Friend NotInheritable Class FileDisk
             Return openedPath
     End Function
 
-    Friend Overrides Function GetBusType() As DiskBusType
-            Return DiskBusType.File
+    Friend Overrides Function GetStatus() As DiskStatus
+            Return DiskStatus.File
     End Function
 
     Friend Overrides Function GetMediaType() As DiskMediaType

@@ -49,7 +49,7 @@ Friend Module SmartNative
         Friend SerialNumber As String = String.Empty
         Private mVendor As String = String.Empty
         Private mMediaType As DiskAccess.DiskBase.DiskMediaType = DiskAccess.DiskBase.DiskMediaType.Unknown
-        Protected DiskType As DiskAccess.DiskBusType = DiskAccess.DiskBusType.Unknown
+        Protected Status As DiskAccess.DiskStatus = DiskAccess.DiskStatus.Unknown
         Private mDeviceNumber As String = String.Empty
         Friend Version As String = String.Empty
         Private mWriteBuffer As IntPtr = IntPtr.Zero
@@ -243,8 +243,8 @@ Friend Module SmartNative
 
         End Function
 
-        Friend Overrides Function GetBusType() As DiskAccess.DiskBusType
-            Return DiskType
+        Friend Overrides Function GetStatus() As DiskAccess.DiskStatus
+            Return Status
         End Function
 
         Friend Overrides Function GetMediaType() As DiskAccess.DiskBase.DiskMediaType
@@ -401,12 +401,11 @@ Friend Module SmartNative
                     Logger.Log(ResourceStringReader.GetResourceString(-2003450129))
 
                     ' Any nonzero first 32-bit value marks a predicted failure. If the request
-                    ' fails, DiskType stays Unknown. DiskType, returned by GetBusType, carries
-                    ' this health state.
+                    ' fails, Status stays Unknown.
                     If Marshal.ReadInt32(outputPtr, 0) = 0 Then
-                        DiskType = DiskAccess.DiskBusType.Healthy
+                        Status = DiskAccess.DiskStatus.Healthy
                     Else
-                        DiskType = DiskAccess.DiskBusType.FailurePredicted
+                        Status = DiskAccess.DiskStatus.FailurePredicted
                     End If
 
                 End If
@@ -785,7 +784,7 @@ Friend Module SmartNative
             ' Size is always computed with 512 bytes per sector.
             Dim sizeText As String = BinaryHelpers.FormatByteSize(GetSectorCount() * 512L)
 
-            If DiskType = DiskAccess.DiskBusType.FailurePredicted Then
+            If Status = DiskAccess.DiskStatus.FailurePredicted Then
                 sizeText &= ResourceStringReader.GetResourceString(-2003450865)
             End If
 
@@ -814,7 +813,7 @@ Friend Module SmartNative
                 index = 0
             End If
 
-            If GetBusType() = DiskAccess.DiskBusType.FailurePredicted Then
+            If GetStatus() = DiskAccess.DiskStatus.FailurePredicted Then
                 index += 4
             End If
 
