@@ -4,7 +4,7 @@ Friend Module Constants
     ''' The disk that stands for no disk.
     ''' </summary>
     Friend Function EmptyDisk() As DiskAccess.DiskBase
-        Return New Setup.ProcessEntry()
+        Return New Volumes.VolumeDisk()
     End Function
 
 End Module

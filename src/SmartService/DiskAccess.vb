@@ -412,10 +412,10 @@ Partial Module DiskAccess
                 ' Image file paths are compared case-insensitively.
                 Return TypeOf other Is FileDisk AndAlso DirectCast(thisDisk, FileDisk).GetOpenedPath().ToLower() = DirectCast(other, FileDisk).GetOpenedPath().ToLower()
             End If
-            ' Any other subclass must be a ProcessEntry. New subclasses need their own branch
+            ' Any other subclass must be a VolumeDisk. New subclasses need their own branch
             ' above.
-            Trace.Assert(TypeOf Me Is Setup.ProcessEntry)
-            Return TypeOf other Is Setup.ProcessEntry AndAlso DirectCast(thisDisk, Setup.ProcessEntry).FilePath = DirectCast(other, Setup.ProcessEntry).FilePath
+            Trace.Assert(TypeOf Me Is Volumes.VolumeDisk)
+            Return TypeOf other Is Volumes.VolumeDisk AndAlso DirectCast(thisDisk, Volumes.VolumeDisk).FilePath = DirectCast(other, Volumes.VolumeDisk).FilePath
         End Function
 
         Friend Function ReadBytes(ByVal sector As Long, ByVal offset As Integer, ByVal count As Integer, ByVal first As Buffers.DataBuffer) As Byte()

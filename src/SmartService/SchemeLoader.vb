@@ -55,7 +55,7 @@ Module SchemeLoader
 
     ''' <summary>
     ''' Maps an id attribute to a disk source. An empty id gives Constants.EmptyDisk. An id whose
-    ''' first four characters match the device prefix opens a physical disk or a process entry;
+    ''' first four characters match the device prefix opens a physical disk or a volume;
     ''' anything else is opened as a file path.
     ''' </summary>
     Friend Function ParseSource(ByVal path As String) As DiskAccess.DiskBase
@@ -74,7 +74,7 @@ Module SchemeLoader
                 ' the first 17 characters are dropped.
                 source = New SmartNative.PhysicalDisk(Right(path, Len(path) - 17))
             ElseIf CStr(path(5)) = ResourceStringReader.GetResourceString(-2003449089) Then
-                source = New Setup.ProcessEntry(CStr(path(4)))
+                source = New Volumes.VolumeDisk(CStr(path(4)))
             Else
                 Throw New System.Exception(ResourceStringReader.GetResourceString(-2003439388))
             End If

@@ -4,13 +4,13 @@ Option Explicit On
 Imports System.Runtime.InteropServices
 Imports System.Runtime.InteropServices.Marshal
 
-Friend Module Setup
+Friend Module Volumes
 
-    Public Class ProcessEntry
+    Public Class VolumeDisk
         Inherits DiskAccess.DiskBase
 
-        Friend DisplayName As String = String.Empty
-        Friend Company As String = String.Empty
+        Friend VolumeLabel As String = String.Empty
+        Friend FileSystemName As String = String.Empty
 
         Private mPartitionName As String = String.Empty
 
@@ -79,23 +79,23 @@ Friend Module Setup
                 Dim FileSystemFlags As UInt32 = 0
                 If NativeMethods.GetVolumeInformationW(FilePath() + ResourceStringReader.GetResourceString(-2003437887), pwVolName, 256UI, pdwVolumeSerialNumber, MaxComponentLength, FileSystemFlags, pwFileSystemName, 256UI) Then
                     Logger.Message(ResourceStringReader.GetResourceString(-2003437710))
-                    DisplayName = Marshal.PtrToStringAuto(pwVolName).Trim()
-                    Company = Marshal.PtrToStringAuto(pwFileSystemName).Trim()
-                    ' Company always ends up non-empty, whether the call fails or returns a blank
-                    ' file system name.
-                    If Company = String.Empty Then Company = ResourceStringReader.GetResourceString(-2003437752)
-                    Logger.Message(ResourceStringReader.GetResourceString(-2003437758) + DisplayName + ResourceStringReader.GetResourceString(-2003450859) + Company)
+                    VolumeLabel = Marshal.PtrToStringAuto(pwVolName).Trim()
+                    FileSystemName = Marshal.PtrToStringAuto(pwFileSystemName).Trim()
+                    ' FileSystemName always ends up non-empty, whether the call fails or returns a
+                    ' blank file system name.
+                    If FileSystemName = String.Empty Then FileSystemName = ResourceStringReader.GetResourceString(-2003437752)
+                    Logger.Message(ResourceStringReader.GetResourceString(-2003437758) + VolumeLabel + ResourceStringReader.GetResourceString(-2003450859) + FileSystemName)
                     ' Path joins the serial number, the partition name and the file system name.
-                    Path = pdwVolumeSerialNumber.ToString() + FilePath() + Company
-                    If DisplayName <> String.Empty Then
-                        GetInfo().Model = DisplayName + ResourceStringReader.GetResourceString(-2003448210) + FilePath() + ResourceStringReader.GetResourceString(-2003437800)
+                    Path = pdwVolumeSerialNumber.ToString() + FilePath() + FileSystemName
+                    If VolumeLabel <> String.Empty Then
+                        GetInfo().Model = VolumeLabel + ResourceStringReader.GetResourceString(-2003448210) + FilePath() + ResourceStringReader.GetResourceString(-2003437800)
                     End If
                     ' The file system part is appended in both cases. Without a label, Model keeps
                     ' the partition-based value set after DetectSize.
-                    GetInfo().Model += ResourceStringReader.GetResourceString(-2003445998) + Company + ResourceStringReader.GetResourceString(-2003437805)
+                    GetInfo().Model += ResourceStringReader.GetResourceString(-2003445998) + FileSystemName + ResourceStringReader.GetResourceString(-2003437805)
                     GetInfo().SerialNumber = pdwVolumeSerialNumber.ToString(ResourceStringReader.GetResourceString(-2003437813))
                 Else
-                    Company = ResourceStringReader.GetResourceString(-2003437752)
+                    FileSystemName = ResourceStringReader.GetResourceString(-2003437752)
                 End If
             Catch ex As Exception
                 Logger.LogException(ex)
@@ -114,7 +114,7 @@ Friend Module Setup
         End Function
 
         Friend Overrides Sub AddToListView(ByVal item As ListViewItem, ByVal listView As ListView)
-            Dim title As String = DisplayName
+            Dim title As String = VolumeLabel
             If FilePath() <> String.Empty Then
                 title = title + ResourceStringReader.GetResourceString(-2003448210) + FilePath() + ResourceStringReader.GetResourceString(-2003437800)
             End If
@@ -123,7 +123,7 @@ Friend Module Setup
             If title = String.Empty Then
                 title = ResourceStringReader.GetResourceString(-2003437822)
             End If
-            Dim details As String = BinaryHelpers.FormatByteSize(GetSectorCount() * 512L) + ResourceStringReader.GetResourceString(-2003450811) + Company
+            Dim details As String = BinaryHelpers.FormatByteSize(GetSectorCount() * 512L) + ResourceStringReader.GetResourceString(-2003450811) + FileSystemName
             If GetMediaTypeName() <> String.Empty Then
                 details = details + ResourceStringReader.GetResourceString(-2003450625) + GetMediaTypeName() + ResourceStringReader.GetResourceString(-2003450634)
             End If
