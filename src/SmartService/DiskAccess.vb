@@ -143,12 +143,12 @@ Partial Module DiskAccess
             candidates.Add(256, 0)
             candidates.Add(512, 0)
             Dim rates As New SortedDictionary(Of Long, Double)()
-            ProgressDialog2.ShowProgressDialog(ResourceStringReader.GetResourceString(-2003448290), False, True)
+            ProgressDialogHelpers.ShowProgressDialog(ResourceStringReader.GetResourceString(-2003448290), False, True)
             Try
                 Dim index As Long = 0
                 For Each candidate As KeyValuePair(Of Long, Double) In candidates
                     index += 1
-                    ProgressDialog2.SetStatusAndProgress(ResourceStringReader.GetResourceString(-2003448065) & index.ToString() & ResourceStringReader.GetResourceString(-2003448104) & candidates.Count.ToString(), -1)
+                    ProgressDialogHelpers.SetStatusAndProgress(ResourceStringReader.GetResourceString(-2003448065) & index.ToString() & ResourceStringReader.GetResourceString(-2003448104) & candidates.Count.ToString(), -1)
                     ' Clearing the shared cache keeps earlier candidates' sectors from being
                     ' served without reading the disk.
                     ObjectCacheManager.ClearCache()
@@ -169,7 +169,7 @@ Partial Module DiskAccess
                         sector += candidate.Key
                         If LoadSectors(sector, CInt(candidate.Key), ReadCache) Then reads += 1
                         Utilities.PumpEvents()
-                        If ProgressDialog2.IsCancelRequested() Then
+                        If ProgressDialogHelpers.IsCancelRequested() Then
                             ' On cancel, the default size is restored and nothing is persisted.
                             ' The Finally block still hides the dialog.
                             ReadAheadSize = 128
@@ -197,7 +197,7 @@ Partial Module DiskAccess
                     PersistentCache.SetValue(ResourceStringReader.GetResourceString(-2003448273) & GetName(), PersistentCache.CacheScope.Machine, ReadAheadSize)
                 End If
             Finally
-                ProgressDialog2.HideProgressDialog()
+                ProgressDialogHelpers.HideProgressDialog()
             End Try
         End Sub
 

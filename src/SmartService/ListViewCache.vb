@@ -16,7 +16,7 @@ Friend Module ListViewCache
   Friend Sub InitializeCache(ByVal showProgress As Boolean)
 
     If showProgress = True Then
-      ProgressDialog2.ShowProgressDialog(ResourceStringReader.GetResourceString(-2003450372), False, False)
+      ProgressDialogHelpers.ShowProgressDialog(ResourceStringReader.GetResourceString(-2003450372), False, False)
     End If
 
     ' Disk numbers 0 to 255 are tried. A disk that fails to open is skipped by the empty Catch, so

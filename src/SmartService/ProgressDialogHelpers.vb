@@ -1,4 +1,4 @@
-Module ProgressDialog2
+Module ProgressDialogHelpers
 
     Private lastValue As Integer = 0
 
