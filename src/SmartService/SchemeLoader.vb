@@ -488,7 +488,7 @@ Module SchemeLoader
                        ByVal b1 As Long, ByVal c1 As Long, ByVal type1 As SyncMode, _
                        Optional ByVal rg_cnt As Long = 1, Optional ByVal ig_cnt As Long = 1)
             ' cnt becomes Cycle, the number of blocks per chunk. Zero or negative is clamped to 1,
-            ' so the divisions in TryGetMask never divide by zero.
+            ' so the divisions in TryGetBlock never divide by zero.
             If cnt <= 0 Then
                 cnt = 1
             End If
@@ -536,7 +536,7 @@ Module SchemeLoader
         ''' parity column 1. Async then gives column 0 and Sync column 2; either way the child
         ''' offset is 1 * 2 + 1 = 3.
         ''' </summary>
-        Friend Overloads Overrides Function TryGetMask(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
+        Friend Overloads Overrides Function TryGetBlock(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
             result = Buffers.SharedBuffer
             If block_i < 0 Then
                 Return False
@@ -582,7 +582,7 @@ Module SchemeLoader
             Dim src_block_i As Long
             src_block_i = row * Me.GetCycle + block_mod
             ' return obtained result
-            If Me.Children(CInt(real_col)).TryGetMask(src_block_i, result) Then
+            If Me.Children(CInt(real_col)).TryGetBlock(src_block_i, result) Then
                 Return True
             End If
             ' try with all children
@@ -600,7 +600,7 @@ Module SchemeLoader
                 ' ``src_block_i''.  Failure is still possible (e.g.
                 ' if a child is smaller in size than its expected size,
                 ' for which real_col is the largest index)
-                If Me.Children(i).TryGetMask(src_block_i, results(i)) = False Then
+                If Me.Children(i).TryGetBlock(src_block_i, results(i)) = False Then
                     Return False
                 End If
             Next
@@ -730,7 +730,7 @@ Module SchemeLoader
             Return (bs * Me.Children.Count) \ 2
         End Function
 
-        Friend Overloads Overrides Function TryGetMask(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
+        Friend Overloads Overrides Function TryGetBlock(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
             result = Buffers.SharedBuffer
             If block_i < 0 Then
                 Return False
@@ -772,7 +772,7 @@ Module SchemeLoader
             ' the chunk.
             src_block_i = row * Me.GetSize + block_mod
             ' return obtained result
-            If Me.Children(CInt(real_col)).TryGetMask(src_block_i, result) Then
+            If Me.Children(CInt(real_col)).TryGetBlock(src_block_i, result) Then
                 Return True
             End If
             Select Case Me.GetKind
@@ -792,7 +792,7 @@ Module SchemeLoader
             End Select
             src_block_i = row * Me.GetSize + block_mod
             ' return obtained result
-            If Me.Children(CInt(real_col)).TryGetMask(src_block_i, result) Then
+            If Me.Children(CInt(real_col)).TryGetBlock(src_block_i, result) Then
                 Return True
             End If
             Return False
@@ -851,7 +851,7 @@ Module SchemeLoader
             Return Me.unit
         End Function
 
-        Friend Overloads Overrides Function TryGetMask(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
+        Friend Overloads Overrides Function TryGetBlock(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
             result = Buffers.SharedBuffer
             If Me.Children.Count = 0 Then
                 Return False
@@ -868,7 +868,7 @@ Module SchemeLoader
             Dim real_col As Long = block_div Mod Me.Children.Count
             Dim row As Long = block_div \ Me.Children.Count
             Dim src_block_i As Long = row * Me.GetUnit + block_i Mod Me.GetUnit
-            Return Me.Children(CInt(real_col)).TryGetMask(src_block_i, result)
+            Return Me.Children(CInt(real_col)).TryGetBlock(src_block_i, result)
         End Function
 
         Friend Overloads Overrides Function Signature() As String
@@ -988,7 +988,7 @@ Module SchemeLoader
             Return bs * (Me.Children.Count - 2)
         End Function
 
-        Friend Overloads Overrides Function TryGetMask(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
+        Friend Overloads Overrides Function TryGetBlock(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
             result = Buffers.SharedBuffer
             If block_i < 0 Then
                 Return False
@@ -1061,7 +1061,7 @@ Module SchemeLoader
             Dim src_block_i As Long
             src_block_i = row * Me.GetCycle + block_mod
             ' return obtained result
-            If Me.Children(CInt(real_col)).TryGetMask(src_block_i, result) Then
+            If Me.Children(CInt(real_col)).TryGetBlock(src_block_i, result) Then
                 Return True
             End If
             ' Hook: fail here if ``fail-read'' mode detected
@@ -1092,7 +1092,7 @@ Module SchemeLoader
                 ' ``src_block_i''.  Failure is still possible (e.g.
                 ' if a child is smaller in size than its expected size,
                 ' for which real_col is the largest index)
-                If Me.Children(i).TryGetMask(src_block_i, results(i)) = False Then
+                If Me.Children(i).TryGetBlock(src_block_i, results(i)) = False Then
                     Return False
                 End If
             Next
@@ -1179,7 +1179,7 @@ Module SchemeLoader
             Return bs
         End Function
 
-        Friend Overloads Overrides Function TryGetMask(ByVal block_i As Long, _
+        Friend Overloads Overrides Function TryGetBlock(ByVal block_i As Long, _
                                                ByRef result As Buffers.DataBuffer) As Boolean
             result = Buffers.SharedBuffer
             If block_i < 0 Then
@@ -1190,7 +1190,7 @@ Module SchemeLoader
             ' past the total returns False.
             For i As Integer = 0 To Me.Children.Count - 1
                 If block_i < Me.Children(i).Capacity Then
-                    Return Me.Children(i).TryGetMask(block_i, result)
+                    Return Me.Children(i).TryGetBlock(block_i, result)
                 End If
                 block_i -= Me.Children(i).Capacity
             Next
@@ -1219,7 +1219,7 @@ Module SchemeLoader
             Return 0
         End Function
 
-        Friend Overloads Overrides Function TryGetMask(ByVal block_i As Long, _
+        Friend Overloads Overrides Function TryGetBlock(ByVal block_i As Long, _
                                                ByRef result As Buffers.DataBuffer) As Boolean
             result = Buffers.SharedBuffer
             Return False
@@ -1235,14 +1235,14 @@ Module SchemeLoader
     End Class
 
     ''' <summary>
-    ''' Base of the layout tree. TryGetMask reads one block by index and returns False when the
+    ''' Base of the layout tree. TryGetBlock reads one block by index and returns False when the
     ''' block is out of range or cannot be read or rebuilt; result is set in either case. Capacity
     ''' is the number of addressable blocks.
     ''' </summary>
     Friend MustInherit Class SchemeNode
 
         Friend Children As Generic.List(Of SchemeNode)
-        Friend MustOverride Function TryGetMask(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
+        Friend MustOverride Function TryGetBlock(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
         Friend MustOverride Function Capacity() As Long
         Friend MustOverride Function Summary() As String
 
@@ -1316,7 +1316,7 @@ Module SchemeLoader
             Return Me.size
         End Function
 
-        Friend Overloads Overrides Function TryGetMask(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
+        Friend Overloads Overrides Function TryGetBlock(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
             result = Buffers.SharedBuffer
             If block_i < 0 Then
                 Return False
@@ -1448,7 +1448,7 @@ Module SchemeLoader
             Return bs
         End Function
 
-        Friend Overloads Overrides Function TryGetMask(ByVal block_i As Long, _
+        Friend Overloads Overrides Function TryGetBlock(ByVal block_i As Long, _
                                                ByRef result As Buffers.DataBuffer) As Boolean
             result = Buffers.SharedBuffer
             If block_i < 0 Then
@@ -1461,7 +1461,7 @@ Module SchemeLoader
                 Return False
             End If
             If Me.i < Me.Children.Count Then
-                If Me.Children(Me.i).TryGetMask(block_i, result) Then
+                If Me.Children(Me.i).TryGetBlock(block_i, result) Then
                     Return True
                 End If
             End If
@@ -1470,7 +1470,7 @@ Module SchemeLoader
                 If i = Me.i Then
                     Continue For
                 End If
-                If Me.Children(i).TryGetMask(block_i, result) Then
+                If Me.Children(i).TryGetBlock(block_i, result) Then
                     Me.i = i
                     Return True
                 End If
@@ -1530,7 +1530,7 @@ Module SchemeLoader
             Return Me.s2
         End Function
 
-        Friend Overloads Overrides Function TryGetMask(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
+        Friend Overloads Overrides Function TryGetBlock(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
             Dim child_cnt As Long
             result = Buffers.SharedBuffer
             If Me.Children.Count = 0 Then
@@ -1557,7 +1557,7 @@ Module SchemeLoader
                 Me.ix(CInt(real_col)) = 0
             End If
             '// try first child
-            If Me.Children(CInt(child_start + Me.ix(CInt(real_col)))).TryGetMask(real_block_i, result) Then
+            If Me.Children(CInt(child_start + Me.ix(CInt(real_col)))).TryGetBlock(real_block_i, result) Then
                 Return True
             End If
             '// try all other children
@@ -1565,7 +1565,7 @@ Module SchemeLoader
                 If Me.ix(CInt(real_col)) = i Then
                     Continue For
                 End If
-                If Me.Children(CInt(child_start + i)).TryGetMask(real_block_i, result) Then
+                If Me.Children(CInt(child_start + i)).TryGetBlock(real_block_i, result) Then
                     Me.ix(CInt(real_col)) = i
                     Return True
                 End If
