@@ -15,7 +15,6 @@ Module Launcher
     Dim m_fmos_start As IntPtr = IntPtr.Zero
     Dim m_fmos_length As UInteger = 0UI
     Dim UpdateTmr As New System.Timers.Timer()
-    Dim m_count As Integer = 0
     Private Sub WriteDiskDescriptionList(ByVal x As DiskIpcModule.DiskDescriptionList)
         Logger.Trace_Enter("WriteDiskDescriptionList")
         If x Is Nothing Then
@@ -32,11 +31,11 @@ Module Launcher
 
         ' Little-endian UTF-16 that throws on invalid surrogates. GetBytes never writes a
         ' byte-order mark, and an encoding failure is logged and nothing is published.
-        Dim enc_ As System.Text.Encoding = _
+        Dim encoding As System.Text.Encoding = _
             New System.Text.UnicodeEncoding(False, True, True)
         Dim encoded_text() As Byte
 
-        Try : encoded_text = enc_.GetBytes(text) : Catch e As Exception
+        Try : encoded_text = encoding.GetBytes(text) : Catch e As Exception
             Logger.Trace_Exception(e)
             Exit Sub
         End Try
@@ -72,11 +71,11 @@ Module Launcher
                                 + "(A;;GA;;;S-1-5-32-544)")
                 Dim dacl_bin_form(dacl.BinaryLength - 1) As Byte
                 dacl.GetBinaryForm(dacl_bin_form, 0)
-                Dim EntitiesPointer As IntPtr = _
+                Dim descriptorPointer As IntPtr = _
                     System.Runtime.InteropServices.Marshal.AllocHGlobal( _
                         dacl_bin_form.Length)
                 System.Runtime.InteropServices.Marshal.Copy(dacl_bin_form, 0, _
-                    EntitiesPointer, dacl_bin_form.Length)
+                    descriptorPointer, dacl_bin_form.Length)
                 Try
                     m_hFileMappingObject = CUInt(CInt(NativeMethods.CreateFileMappingW(UInt32.MaxValue, _
                         IntPtr.Zero, _
@@ -88,7 +87,7 @@ Module Launcher
                     ' applied.
                     SetKernelObjectSecurity( _
                         m_hFileMappingObject, 4, _
-                        EntitiesPointer)
+                        descriptorPointer)
 
                     ' A length of zero maps the whole object. m_fmos_length is set only after the
                     ' view exists.
@@ -98,7 +97,7 @@ Module Launcher
                 Finally
                     ' The descriptor memory is needed only for the SetKernelObjectSecurity call
                     ' and is freed on every path.
-                    System.Runtime.InteropServices.Marshal.FreeHGlobal(EntitiesPointer)
+                    System.Runtime.InteropServices.Marshal.FreeHGlobal(descriptorPointer)
                 End Try
             End If
 
@@ -282,17 +281,17 @@ Module Launcher
     ''' error propagates to the caller.
     ''' </summary>
     Friend Function ReadDiskDescription(ByVal DiskNum As String) As DiskIpcModule.DiskDescription
-        Using disk_j As SmartNative.PhysicalDisk = _
+        Using disk As SmartNative.PhysicalDisk = _
                         New SmartNative.PhysicalDisk(DiskNum)
             Dim d As New DiskIpcModule.DiskDescription
-            d.Model = disk_j.GetInfo().Model
-            d.Revision = disk_j.GetInfo().FirmwareRevision
-            d.Serial = disk_j.GetInfo().SerialNumber
-            d.Attributes = disk_j.ReadSmartAttributes()
+            d.Model = disk.GetInfo().Model
+            d.Revision = disk.GetInfo().FirmwareRevision
+            d.Serial = disk.GetInfo().SerialNumber
+            d.Attributes = disk.ReadSmartAttributes()
             With d
                 .DisplayName = "Disk Number Windows " + DiskNum + "; Connected via " _
-                               + disk_j.GetListViewText() + ",Capacity in GB :" _
-                               + BinaryHelpers.conv2giga(disk_j.GetSizeInBytes())
+                               + disk.GetListViewText() + ",Capacity in GB :" _
+                               + BinaryHelpers.conv2giga(disk.GetSizeInBytes())
             End With
 
             Return d
@@ -302,28 +301,28 @@ Module Launcher
     ''' Starting ten days back makes the first timer tick publish immediately.
     ''' </summary>
     Dim LastWriteDate As DateTime = Now.AddDays(-10)
-    Private Sub UpdateTmr__Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs)
-        Dim current As DateTime = Now, x As TimeSpan
-        x = current.Subtract(LastWriteDate)
+    Private Sub UpdateTmr_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs)
+        Dim current As DateTime = Now, elapsed As TimeSpan
+        elapsed = current.Subtract(LastWriteDate)
         ' The timer ticks every 5 s, so a list is published once 60 s have passed, which means
         ' every 60 to 65 s.
-        If x.TotalSeconds < 60UI Then Return
+        If elapsed.TotalSeconds < 60UI Then Return
         ' Ticks during the scan return above.
         LastWriteDate = current
 
-        Dim t As New DiskIpcModule.DiskDescriptionList
+        Dim list As New DiskIpcModule.DiskDescriptionList
         ' Probes disk indices 0 through 10. A missing or unreadable disk throws and is skipped, so
         ' the list holds only disks that read fully.
         For i As Integer = 0 To 10
             Try
-                t.Disks.Add(ReadDiskDescription(i.ToString()))
+                list.Disks.Add(ReadDiskDescription(i.ToString()))
             Catch ex As Exception
             End Try
         Next
         ' The 60 s gap is counted from the end of the scan, not its start.
         LastWriteDate = Now
-        t.Timestamp = Now
-        WriteDiskDescriptionList(t)
+        list.Timestamp = Now
+        WriteDiskDescriptionList(list)
     End Sub
     Dim firsttime As Boolean = True
     Friend Sub StartMonitoring()
@@ -332,7 +331,7 @@ Module Launcher
         ' StopMonitoring does not add a second handler.
         If firsttime Then
             DiskIpcModule.CreateMutex()
-            AddHandler UpdateTmr.Elapsed, AddressOf UpdateTmr__Elapsed
+            AddHandler UpdateTmr.Elapsed, AddressOf UpdateTmr_Elapsed
             firsttime = False
         End If
         UpdateTmr.Start()
