@@ -291,7 +291,7 @@ Module Launcher
             With d
                 .DisplayName = "Disk Number Windows " + DiskNum + "; Connected via " _
                                + disk.GetListViewText() + ",Capacity in GB :" _
-                               + BinaryHelpers.conv2giga(disk.GetSizeInBytes())
+                               + BinaryHelpers.FormatGigabytes(disk.GetSizeInBytes())
             End With
 
             Return d

@@ -368,7 +368,7 @@ Friend Module BinaryHelpers
     ''' <summary>
     ''' A size in bytes as gigabytes (1024 ^ 3 bytes), with one decimal: 1610612736 gives "1.5".
     ''' </summary>
-    Friend Function conv2giga(ByVal an_Size As Long) As String
+    Friend Function FormatGigabytes(ByVal an_Size As Long) As String
         Return (an_Size / 1024 / 1024 / 1024).ToString("#,##0.0")
     End Function
 

@@ -7,7 +7,7 @@ Public Class ServiceTests
         d.Model = HexStringDecoder.HexToText("4153534D4E552047", True)
         d.Serial = HexStringDecoder.HexToText("31323334", False)
         d.Revision = "FW01"
-        d.DisplayName = "Disk Number Windows 0; Connected via SATA,Capacity in GB :" + BinaryHelpers.conv2giga(1610612736L)
+        d.DisplayName = "Disk Number Windows 0; Connected via SATA,Capacity in GB :" + BinaryHelpers.FormatGigabytes(1610612736L)
         Dim attributes As New SortedList(Of Byte, Smart.SmartAttribute)
         Dim attribute As New Smart.SmartAttribute
         attribute.RawValue = CULng(5UI + 1US * 4294967296.0)
