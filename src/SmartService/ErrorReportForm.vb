@@ -10,7 +10,7 @@ Friend Class ErrorReportForm
     ''' Runs on every close, including the title-bar button, so the report choice applies however
     ''' the dialog is closed.
     ''' </summary>
-    Private Sub MyClosingEvent(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub ErrorReportForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
         If chkSendReport.Checked = True Then
             Me.DialogResult = DialogResult.OK '- tells the calling code the send report is checked   
@@ -31,7 +31,7 @@ Friend Class ErrorReportForm
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub Form2_OnLoad(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub ErrorReportForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         picErrorIcon.Image = Drawing.SystemIcons.Error.ToBitmap
 
