@@ -6,7 +6,6 @@ Friend Module BuildInfo
     ''' <remarks></remarks>
     Friend Function GetBuildNumber() As Integer
         ' Build 4250 gives 50. Builds below 4200 give negative numbers.
-        Dim SS As Integer = My.Application.Info.Version.Build - 4200
-        Return CInt(SS)
+        Return My.Application.Info.Version.Build - 4200
     End Function
 End Module
