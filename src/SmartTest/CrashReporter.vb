@@ -167,8 +167,7 @@ Friend NotInheritable Class CrashReporter
     End Sub
 
     Public Shared Function GetSendReport() As Boolean
-        Dim value As Boolean = s_sendReport
-        Return value
+        Return s_sendReport
     End Function
 
     Public Shared Sub SetSendReport(ByVal value As Boolean)
@@ -176,8 +175,7 @@ Friend NotInheritable Class CrashReporter
     End Sub
 
     Private Shared Function GetReportUrl() As String
-        Dim value As String = s_reportUrl
-        Return value
+        Return s_reportUrl
     End Function
 
     Private Shared Sub SetReportUrl(ByVal value As String)
@@ -185,8 +183,7 @@ Friend NotInheritable Class CrashReporter
     End Sub
 
     Public Shared Function GetCustomerName() As String
-        Dim value As String = s_customerName
-        Return value
+        Return s_customerName
     End Function
 
     Public Shared Sub SetCustomerName(ByVal value As String)
@@ -194,8 +191,7 @@ Friend NotInheritable Class CrashReporter
     End Sub
 
     Public Shared Function GetCustomerEmail() As String
-        Dim value As String = s_customerEmail
-        Return value
+        Return s_customerEmail
     End Function
 
     Public Shared Sub SetCustomerEmail(ByVal value As String)
@@ -203,8 +199,7 @@ Friend NotInheritable Class CrashReporter
     End Sub
 
     Public Shared Function GetHardwareHash() As String
-        Dim value As String = s_hardwareHash
-        Return value
+        Return s_hardwareHash
     End Function
 
     Public Shared Sub SetHardwareHash(ByVal value As String)
@@ -212,8 +207,7 @@ Friend NotInheritable Class CrashReporter
     End Sub
 
     Public Shared Function GetShowDialog() As Boolean
-        Dim value As Boolean = s_showDialog
-        Return value
+        Return s_showDialog
     End Function
 
     Public Shared Sub SetShowDialog(ByVal value As Boolean)
@@ -637,7 +631,7 @@ Friend NotInheritable Class CrashReporter
                 inner = inner.InnerException
             End While
 
-            .Append(CFTimerReport())
+            .Append(CreateStringTimers())
             .Append(CreateStringMemory())
             ' Must run before the hardware hash at 612: GetHardwareDetails, reached from here,
             ' fills s_hardwareId, which CreateStringHardwareHash adds to its hash input.
@@ -1393,7 +1387,7 @@ Friend NotInheritable Class CrashReporter
 
 #Region "Formatting"
 
-    Private Shared Function CFTimerReport() As String
+    Private Shared Function CreateStringTimers() As String
 
         ' define string to store return data
         Dim allTimerInformation As String = String.Empty
