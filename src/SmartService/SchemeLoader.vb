@@ -673,18 +673,18 @@ Module SchemeLoader
     Friend NotInheritable Class RoundNode
         Inherits SchemeNode
 
-        Private cntRP As Long = 1
+        Private chunkSize As Long = 1
         Private mode As ProximityKind
-        Private pdist As Long = 0
+        Private spacing As Long = 0
 
         Friend Sub New(ByVal cnt As Long, _
                        ByVal m As ProximityKind, ByVal pd As Long)
             If cnt <= 0 Then
                 cnt = 1
             End If
-            Me.cntRP = cnt
+            Me.chunkSize = cnt
             Me.mode = m
-            Me.pdist = pd
+            Me.spacing = pd
         End Sub
 
         Friend Overloads Overrides Function Summary() As String
@@ -693,7 +693,7 @@ Module SchemeLoader
         End Function
 
         Friend Function GetSize() As Long
-            Return Me.cntRP
+            Return Me.chunkSize
         End Function
 
         Friend Function GetKind() As ProximityKind
@@ -701,7 +701,7 @@ Module SchemeLoader
         End Function
 
         Friend Function GetSpacing() As Long
-            Return Me.pdist
+            Return Me.spacing
         End Function
 
         ''' <summary>
@@ -801,8 +801,8 @@ Module SchemeLoader
         Friend Overloads Overrides Function Signature() As String
             Dim result As String
             result = ResourceStringReader.GetResourceString(-2003448437)
-            result += Me.cntRP.ToString & ResourceStringReader.GetResourceString(-2003448658)
-            result += Me.pdist.ToString & ResourceStringReader.GetResourceString(-2003448658)
+            result += Me.chunkSize.ToString & ResourceStringReader.GetResourceString(-2003448658)
+            result += Me.spacing.ToString & ResourceStringReader.GetResourceString(-2003448658)
             result += Me.mode.ToString & ResourceStringReader.GetResourceString(-2003448658)
             result += MyBase.Signature
             Return result
@@ -811,7 +811,7 @@ Module SchemeLoader
         Friend Overloads Overrides Sub WriteXml(ByVal xw As Xml.XmlTextWriter)
             xw.WriteStartElement(ResourceStringReader.GetResourceString(-2003448437))
             xw.WriteStartAttribute(ResourceStringReader.GetResourceString(-2003448464))
-            xw.WriteValue(Me.cntRP)
+            xw.WriteValue(Me.chunkSize)
             xw.WriteEndAttribute()
             xw.WriteStartAttribute(ResourceStringReader.GetResourceString(-2003438978))
             Select Case Me.mode
@@ -824,7 +824,7 @@ Module SchemeLoader
             End Select
             xw.WriteEndAttribute()
             xw.WriteStartAttribute(ResourceStringReader.GetResourceString(-2003439084))
-            xw.WriteValue(Me.pdist)
+            xw.WriteValue(Me.spacing)
             xw.WriteEndAttribute()
             MyBase.WriteXml(xw)
             xw.WriteEndElement()
@@ -1495,10 +1495,10 @@ Module SchemeLoader
     Friend NotInheritable Class GridNode
         Inherits SchemeNode
 
-        Private cntGX As Long = 1
-        Private dep As Long = 1
-        Private s1 As Long = 1
-        Private s2 As Long = 0
+        Private blockSize As Long = 1
+        Private rowCount As Long = 1
+        Private columnCount As Long = 1
+        Private baseIndex As Long = 0
         Private ix As New Generic.Dictionary(Of Integer, Integer)
 
         Friend Sub New(ByVal cnt As Long, ByVal dp As Long, ByVal s1p As Long, ByVal s2p As Long)
@@ -1511,23 +1511,23 @@ Module SchemeLoader
             Trace.Assert(s1p = 1)
             Trace.Assert(s2p = 0)
 
-            Me.s1 = s1p
-            Me.s2 = s2p
-            Me.dep = dp
-            Me.cntGX = cnt
+            Me.columnCount = s1p
+            Me.baseIndex = s2p
+            Me.rowCount = dp
+            Me.blockSize = cnt
         End Sub
 
         Friend Function GetBlockSize() As Long
-            Return Me.cntGX
+            Return Me.blockSize
         End Function
         Friend Function GetRowCount() As Long
-            Return Me.dep
+            Return Me.rowCount
         End Function
         Friend Function GetColumnCount() As Long
-            Return Me.s1
+            Return Me.columnCount
         End Function
         Friend Function GetBaseIndex() As Long
-            Return Me.s2
+            Return Me.baseIndex
         End Function
 
         Friend Overloads Overrides Function TryGetBlock(ByVal block_i As Long, ByRef result As Buffers.DataBuffer) As Boolean
@@ -1601,7 +1601,7 @@ Module SchemeLoader
             xw.WriteStartElement(ResourceStringReader.GetResourceString(-2003448517))
 
             xw.WriteStartAttribute(ResourceStringReader.GetResourceString(-2003448464))
-            xw.WriteValue(Me.cntGX)
+            xw.WriteValue(Me.blockSize)
             xw.WriteEndAttribute()
             xw.WriteStartAttribute(ResourceStringReader.GetResourceString(-2003448530))
             xw.WriteValue(Me.GetRowCount)
@@ -1621,7 +1621,7 @@ Module SchemeLoader
         Friend Overloads Overrides Function Summary() As String
             Return String.Format(ResourceStringReader.GetResourceString(-2003448327), _
                                   Me.Children.Count, _
-                                  Me.cntGX, _
+                                  Me.blockSize, _
                                   Me.GetRowCount, _
                                   Me.GetColumnCount, _
                                   Me.GetBaseIndex)
