@@ -11,7 +11,7 @@ Module ProgressDialogHelpers
         My.Forms.ProgressDialog.ProgressBar1.Visible = showProgress
         My.Forms.ProgressDialog.LabelProgress.Visible = showProgress
         My.Forms.ProgressDialog.Owner = SmartTest.My.Forms.FormMain
-        ' The loop can disable ProgressForm too, so it is re-enabled afterwards to keep Cancel
+        ' The loop can disable ProgressDialog too, so it is re-enabled afterwards to keep Cancel
         ' usable.
         For Each openForm As Form In Application.OpenForms
             openForm.Enabled = False
@@ -21,7 +21,7 @@ Module ProgressDialogHelpers
         My.Forms.ProgressDialog.Enabled = True
         My.Forms.ProgressDialog.ButtonCancel.Enabled = allowCancel
         My.Forms.ProgressDialog.Show()
-        ' The dialog is centred over MainForm once it has been shown.
+        ' The dialog is centred over FormMain once it has been shown.
         My.Forms.ProgressDialog.Left = centerX - My.Forms.ProgressDialog.Width \ 2
         My.Forms.ProgressDialog.Top = centerY - My.Forms.ProgressDialog.Height \ 2
         Utilities.PumpEvents()

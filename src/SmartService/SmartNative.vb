@@ -447,7 +447,7 @@ Friend Module SmartNative
 
                 If NativeMethods.DeviceIoControl(Handle, &H70000, IntPtr.Zero, 0, geometryPtr, Marshal.SizeOf(geometry), bytesReturned, IntPtr.Zero) Then
                     Marshal.PtrToStructure(geometryPtr, geometry)
-                    ' When the geometry request fails, LogicalSectorSize keeps its previous value.
+                    ' When the geometry request fails, BytesPerSector keeps its previous value.
                     ' The physical sector and cache sizes below are scaled by it.
                     Info.BytesPerSector = geometry.SectorSize
                     Logger.LogFormat(ResourceStringReader.GetResourceString(-2003450213), Info.BytesPerSector)
@@ -715,7 +715,7 @@ Friend Module SmartNative
             If (words(106) And &H4000) <> 0 AndAlso (words(106) And &H8000) = 0 Then
                 ' Word 106 counts only with bit 14 set and bit 15 clear. Its low 4 bits are a
                 ' power of two, so 512-byte logical sectors and a value of 3 give 4096. Otherwise
-                ' PhysicalSectorSize is left unchanged.
+                ' BytesPerPhysicalSector is left unchanged.
                 Info.BytesPerPhysicalSector = CULng(Info.BytesPerSector * 2 ^ (words(106) And 15))
             End If
 
